@@ -71,6 +71,21 @@ Partial Public Class frmPrincipal
         InitializeComponent()
     End Sub
 
+    Private Sub frmPrincipal_Load(sender As Object, e As EventArgs) Handles Me.Load
+        LeerArchivoConfiguracionBD()
+    End Sub
+
+    ''' <summary>
+    ''' Reloads the log grid from RalbeNia_Log, newest first.
+    ''' </summary>
+    Private Sub dataRefresh()
+        Dim tabla As DataTable = BaseDatos.HacerQuery("SELECT Id,Descripcion,Fecha FROM RalbeNia_Log ORDER BY Id DESC", CadenaConex)
+        DataGridView1.Rows.Clear()
+        For Each fila As DataRow In tabla.Rows
+            DataGridView1.Rows.Add(fila("Id"), fila("Descripcion"), fila("Fecha"))
+        Next
+    End Sub
+
     'Form reemplaza a Dispose para limpiar la lista de componentes.
     <System.Diagnostics.DebuggerNonUserCode()> _
     Protected Overrides Sub Dispose(ByVal disposing As Boolean)

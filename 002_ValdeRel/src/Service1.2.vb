@@ -26,7 +26,7 @@ Partial Public Class Service1
                     For cont = 0 To dt.Rows.Count - 1
                         '-Inicio.Sucursal
                         CadenaConexSucursales = "Data Source=" & dt.Rows(cont)("Servidor") & ";Initial Catalog=" & dt.Rows(cont)("BaseDatos") & ";User ID =" & dt.Rows(cont)("Usuario") & ";Password=" & dt.Rows(cont)("Clave") & ""
-                        BuscarDatosSaint(CadenaConexSucursales)
+                        BuscarDatosSaintSuc(CadenaConexSucursales)
                         FechaDiaActual = BuscarFechaLocal()
                         Dim FechaLic As String = BuscarFechaLic(CadenaConexSucursales)
                         ' Days are read before any VerificarSerial call below, so the upload
@@ -99,7 +99,7 @@ Partial Public Class Service1
                     For cont = 0 To dt.Rows.Count - 1
                         '-Inicio.Sucursal
                         CadenaConexSucursales = "Data Source=" & dt.Rows(cont)("Servidor") & ";Initial Catalog=" & dt.Rows(cont)("BaseDatos") & ";User ID =" & dt.Rows(cont)("Usuario") & ";Password=" & dt.Rows(cont)("Clave") & ""
-                        BuscarDatosSaint(CadenaConexSucursales)
+                        BuscarDatosSaintSuc(CadenaConexSucursales)
                         FechaDiaActual = BuscarFechaLocal()
                         Dim FechaLic As String = BuscarFechaLic(CadenaConexSucursales)
                         DiasDisponibles = BuscarDiasLic(CadenaConexSucursales)
@@ -157,7 +157,7 @@ Partial Public Class Service1
                     For cont = 0 To dt.Rows.Count - 1
                         '-Inicio.Sucursal
                         CadenaConexSucursales = "Data Source=" & dt.Rows(cont)("Servidor") & ";Initial Catalog=" & dt.Rows(cont)("BaseDatos") & ";User ID =" & dt.Rows(cont)("Usuario") & ";Password=" & dt.Rows(cont)("Clave") & ""
-                        BuscarDatosSaint(CadenaConexSucursales)
+                        BuscarDatosSaintSuc(CadenaConexSucursales)
                         FechaDiaActual = BuscarFechaLocal()
                         Dim FechaLic As String = BuscarFechaLic(CadenaConexSucursales)
                         DiasDisponibles = BuscarDiasLic(CadenaConexSucursales)
@@ -215,7 +215,7 @@ Partial Public Class Service1
                     For cont = 0 To dt.Rows.Count - 1
                         '-Inicio.Sucursal
                         CadenaConexSucursales = "Data Source=" & dt.Rows(cont)("Servidor") & ";Initial Catalog=" & dt.Rows(cont)("BaseDatos") & ";User ID =" & dt.Rows(cont)("Usuario") & ";Password=" & dt.Rows(cont)("Clave") & ""
-                        BuscarDatosSaint(CadenaConexSucursales)
+                        BuscarDatosSaintSuc(CadenaConexSucursales)
                         FechaDiaActual = BuscarFechaLocal()
                         Dim FechaLic As String = BuscarFechaLic(CadenaConexSucursales)
                         DiasDisponibles = BuscarDiasLic(CadenaConexSucursales)
@@ -275,7 +275,7 @@ Partial Public Class Service1
                     For cont = 0 To dt.Rows.Count - 1
                         '-Inicio.Sucursal
                         CadenaConexSucursales = "Data Source=" & dt.Rows(cont)("Servidor") & ";Initial Catalog=" & dt.Rows(cont)("BaseDatos") & ";User ID =" & dt.Rows(cont)("Usuario") & ";Password=" & dt.Rows(cont)("Clave") & ""
-                        BuscarDatosSaint(CadenaConexSucursales)
+                        BuscarDatosSaintSuc(CadenaConexSucursales)
                         FechaDiaActual = BuscarFechaLocal()
                         Dim FechaLic As String = BuscarFechaLic(CadenaConexSucursales)
                         DiasDisponibles = BuscarDiasLic(CadenaConexSucursales)

@@ -23,9 +23,9 @@ Partial Public Class Service1
                 If dtSucursales.Rows.Count > 0 Then
                     For c As Integer = 0 To dtSucursales.Rows.Count - 1
                         CadenaConexSucursales = "Data Source=" & dtSucursales.Rows(c)("Servidor") & ";Initial Catalog=" & dtSucursales.Rows(c)("BaseDatos") & ";User ID =" & dtSucursales.Rows(c)("Usuario") & ";Password=" & dtSucursales.Rows(c)("Clave") & ""
-                        BuscarDatosSaint(CadenaConexSucursales)
+                        BuscarDatosSaintSuc(CadenaConexSucursales)
 
-                        FechaDiaActual = funciones.BuscarFechaLocal() 'Tomamos la fecha del sistema
+                        FechaDiaActual = BuscarFechaLocal() 'Tomamos la fecha del sistema
                         Dim FechaVencimientoSistema As String = funciones.BuscarFechaLic(CadenaConexSucursales)
                         DiasDisponibles = funciones.BuscarDiasLic(CadenaConexSucursales)
 
@@ -97,7 +97,7 @@ Partial Public Class Service1
                 fecha_venc = CStr(obj.SelectToken("fecha_venc"))
             Next
 
-            FechaDiaWEB = funciones.BuscarFechaLocal()
+            FechaDiaWEB = BuscarFechaLocal()
             FechaActivacionWEB = FechaMysql(fecha_act)
             FechaVencimientoWEB = FechaMysql(fecha_venc)
 

@@ -182,7 +182,7 @@ Partial Public Class Service1
 
             Catch ex As Exception
                 ' Failures here are written both to the RegistrarLog log and to the log table.
-                ModuloInternet.RegistrarLog(ex.Message.ToString)
+                RegistrarLog(ex.Message.ToString)
                 'INSERTAR EN RALBENIA_LOG
                 BaseDatos.HacerQuery("INSERT INTO RalbeNia_Log (Descripcion,Fecha) VALUES ('" & ex.Message.ToString.Replace("'", "''") & "','" & Format(DateTime.Now, "dd/MM/yyyy HH:mm:ss") & "')", CadenaConex)
             End Try

@@ -143,7 +143,7 @@ Partial Public Class Service1
         Catch ex As Exception
             ' The error is written both to RegistrarLog and to the log table. If the table insert
             ' itself throws, that exception leaves this method.
-            ModuloInternet.RegistrarLog(ex.Message.ToString)
+            RegistrarLog(ex.Message.ToString)
             Dim CadSql As String = "INSERT INTO RalbeNia_Log (Descripcion,Fecha) VALUES ('" & ex.Message.ToString.Replace("'", "''") & "','" & Format(Date.Now, "dd/MM/yyyy HH:mm:ss") & "')"
             BaseDatos.HacerQuery(CadSql, CadenaConex)
         End Try

@@ -86,7 +86,7 @@ Partial Public Class Service1
                         ' Each active row of RalbeNia_Suc gets its own connection string,
                         ' built from its Servidor, BaseDatos, Usuario and Clave columns.
                         CadenaConexSucursales = "Data Source=" & dtr.Rows(index)("Servidor") & ";Initial Catalog=" & dtr.Rows(index)("BaseDatos") & ";User ID =" & dtr.Rows(index)("Usuario") & ";Password=" & dtr.Rows(index)("Clave") & ""
-                        BuscarDatosSaint(CadenaConexSucursales)
+                        BuscarDatosSaintSuc(CadenaConexSucursales)
                         FechaDiaActual = BuscarFechaLocal()
                         Dim FechaLic As String = BuscarFechaLic(CadenaConexSucursales)
                         ' The days are read before any serial check below. The upload decision
@@ -159,7 +159,7 @@ Partial Public Class Service1
                     For index = 0 To dtr.Rows.Count - 1
 
                         CadenaConexSucursales = "Data Source=" & dtr.Rows(index)("Servidor") & ";Initial Catalog=" & dtr.Rows(index)("BaseDatos") & ";User ID =" & dtr.Rows(index)("Usuario") & ";Password=" & dtr.Rows(index)("Clave") & ""
-                        BuscarDatosSaint(CadenaConexSucursales)
+                        BuscarDatosSaintSuc(CadenaConexSucursales)
                         FechaDiaActual = BuscarFechaLocal()
                         Dim FechaLic As String = BuscarFechaLic(CadenaConexSucursales)
                         DiasDisponibles = BuscarDiasLic(CadenaConexSucursales)
@@ -212,7 +212,7 @@ Partial Public Class Service1
                     For index = 0 To dtr.Rows.Count - 1
 
                         CadenaConexSucursales = "Data Source=" & dtr.Rows(index)("Servidor") & ";Initial Catalog=" & dtr.Rows(index)("BaseDatos") & ";User ID =" & dtr.Rows(index)("Usuario") & ";Password=" & dtr.Rows(index)("Clave") & ""
-                        BuscarDatosSaint(CadenaConexSucursales)
+                        BuscarDatosSaintSuc(CadenaConexSucursales)
                         FechaDiaActual = BuscarFechaLocal()
                         Dim FechaLic As String = BuscarFechaLic(CadenaConexSucursales)
                         DiasDisponibles = BuscarDiasLic(CadenaConexSucursales)
