@@ -197,7 +197,8 @@ Class ServidorTds
             c.Open()
             If nuevo Then
                 For Each guion As String In GuionesDe(catalogo)
-                    Using cmd As New SqliteCommand(Traducir(File.ReadAllText(guion)), c)
+                    Dim lineas As IEnumerable(Of String) = File.ReadAllLines(guion).Where(Function(l) Not l.TrimStart().StartsWith("--"))
+                    Using cmd As New SqliteCommand(Traducir(String.Join(vbLf, lineas)), c)
                         cmd.ExecuteNonQuery()
                     End Using
                 Next

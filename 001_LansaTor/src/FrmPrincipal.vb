@@ -73,6 +73,78 @@ Partial Public Class frmPrincipal
 
     Private Sub frmPrincipal_Load(sender As Object, e As EventArgs) Handles Me.Load
         LeerArchivoConfiguracionBD()
+        UrlWeb = BuscarUrlConex()
+        BuscarDatosSaint()
+        VerificarSerial()
+        varDiasActivos = DateDiff(DateInterval.Day, FechaDiaWEB, FechaVencimientoWEB)
+        ToolStripServerName.Text = BDServer
+        ToolStripBdName.Text = BDName
+        ToolStripEmpresaName.Text = NombreSaint
+        ToolStripSerialName.Text = LicSaint
+        ToolStripDiasName.Text = varDiasActivos
+        ToolStripCanal.Text = CanalInstalador
+        CargarSucursales()
+        dataRefresh()
+    End Sub
+
+    ''' <summary>
+    ''' Lists the active branches in cmbEmpresa, as the service walks them.
+    ''' </summary>
+    Private Sub CargarSucursales()
+        cmbEmpresa.DisplayMember = "Sucursal"
+        cmbEmpresa.DataSource = BaseDatos.HacerQuery("SELECT * FROM RalbeNia_Suc WHERE Activo='1' ", CadenaConex)
+    End Sub
+
+    ''' <summary>
+    ''' Sets the picked branch's connection, name and licence for the uploads; False when no branch
+    ''' is picked.
+    ''' </summary>
+    Private Function PrepararSucursal() As Boolean
+        Dim fila As DataRowView = TryCast(cmbEmpresa.SelectedItem, DataRowView)
+        If fila Is Nothing Then
+            MessageBox.Show("Seleccione una Sucursal.", "Sistemas", MessageBoxButtons.OK, MessageBoxIcon.Error)
+            Return False
+        End If
+        CadenaConexSucursal = "Data Source=" & fila("Servidor") & ";Initial Catalog=" & fila("BaseDatos") & ";User ID =" & fila("Usuario") & ";Password=" & fila("Clave") & ""
+        NombreSucursal = fila("Sucursal")
+        BuscarDatosSaintSucursal(CadenaConexSucursal)
+        Return True
+    End Function
+
+    Private Sub btnSincronizar_Click(sender As Object, e As EventArgs) Handles btnSincronizar.Click
+        If PrepararSucursal() Then
+            Upload_Safact(CadenaConexSucursal)
+            Upload_Saitemfac(CadenaConexSucursal)
+            Upload_Sacomp(CadenaConexSucursal)
+            Upload_Saitemcom(CadenaConexSucursal)
+        End If
+    End Sub
+
+    Private Sub btnMaestro_Click(sender As Object, e As EventArgs) Handles btnMaestro.Click
+        If PrepararSucursal() Then
+            Upload_Saconf(CadenaConexSucursal)
+            Upload_Saacxc(CadenaConexSucursal)
+            Upload_Saacxp(CadenaConexSucursal)
+            Upload_Saprov(CadenaConexSucursal)
+            Upload_Satarj(CadenaConexSucursal)
+            Upload_Saoper(CadenaConexSucursal)
+            Upload_Saesta(CadenaConexSucursal)
+        End If
+    End Sub
+
+    Private Sub cmdConfig_Click(sender As Object, e As EventArgs) Handles cmdConfig.Click
+        Dim configurar As New frmConfigurarConexion
+        configurar.ShowDialog()
+        CargarSucursales()
+    End Sub
+
+    Private Sub NotifyIcon1_DoubleClick(sender As Object, e As EventArgs) Handles NotifyIcon1.DoubleClick
+        Me.Visible = True
+    End Sub
+
+    Private Sub mnuSalir_Click(sender As Object, e As EventArgs) Handles mnuSalir.Click
+        NotifyIcon1.Visible = False
+        Application.Exit()
     End Sub
 
     ''' <summary>

@@ -169,7 +169,7 @@ Partial Public Class frmPrincipal
     ''' <summary>
     ''' This hides the form instead of closing it, so its state stays in memory.
     ''' </summary>
-    Private Sub btnCerrar_Click(sender As Object, e As EventArgs)
+    Private Sub btnCerrar_Click(sender As Object, e As EventArgs) Handles btnCerrar.Click
         Me.Visible = False
     End Sub
 
