@@ -9,6 +9,8 @@ Public Class FrmConfigurarConexionTests
     <Fact>
     Public Sub BranchesAreTestedAddedEditedAndDeleted()
         Dim cadena As String = Principal()
+        ' As frmPrincipal's Load leaves it before this form opens: the licence server is the stand-in.
+        UrlWeb = BuscarUrlConex()
         Dim sucursal As String = NuevoCatalogo("tSucursal")
         Insertar(sucursal, "SACONF", "Descrip", "SUCURSAL NORTE", "NroSerial", "NORTE-1")
         Using ventana As New frmConfigurarConexion
