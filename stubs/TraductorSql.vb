@@ -97,12 +97,13 @@ Module TraductorSql
                 j += 1
             End While
             args.Add(sql.Substring(desde, j - desde).Trim())
-            Dim nuevo As String = cambio(Funcion(String.Join(Chr(1), args), nombre, cambio).Split(Chr(1)).ToList())
+            Dim nuevo As String = cambio(args)
             If nuevo Is Nothing Then
                 inicio = m.Index + m.Length
             Else
+                ' The search goes on inside the rewrite, so a call nested in the arguments is met next.
                 sql = sql.Substring(0, m.Index) & nuevo & sql.Substring(Math.Min(j + 1, sql.Length))
-                inicio = m.Index + nuevo.Length
+                inicio = m.Index + 1
             End If
         Loop
     End Function
