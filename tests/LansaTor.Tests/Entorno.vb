@@ -67,8 +67,8 @@ Module Preparar
         Dim carpeta As String = Path.Combine(Path.GetTempPath(), "lt" & Guid.NewGuid().ToString("N"))
         Directory.CreateDirectory(carpeta)
         Environment.CurrentDirectory = carpeta
-        Dim partes As String() = cadena.Split(";"c)
-        CrearArchivoConfiguracionBD(partes(0).Split("="c)(1), partes(1).Split("="c)(1), "sa", "clave", url)
+        Dim partes As New SqlClient.SqlConnectionStringBuilder(cadena)
+        CrearArchivoConfiguracionBD(partes.DataSource, partes.InitialCatalog, "sa", "clave", url)
         LeerArchivoConfiguracionBD()
         Return cadena
     End Function
@@ -79,7 +79,7 @@ Module Preparar
         Insertar(cadena, "SACONF", "Descrip", nombre, "NroSerial", serial)
         BaseDatos.NonQuery("ALTER TABLE [dbo].[SACONF] ADD NroSerialDs varchar(25) null ", cadena)
         BaseDatos.NonQuery("UPDATE SACONF SET NroSerialDs = NroSerial ", cadena)
-        Dim catalogo As String = cadena.Split(";"c)(1).Split("="c)(1)
+        Dim catalogo As String = New SqlClient.SqlConnectionStringBuilder(cadena).InitialCatalog
         Insertar(principal, "RalbeNia_Suc", "Sucursal", nombre, "Servidor", "127.0.0.1,14330", "BaseDatos", catalogo, "Usuario", "sa", "Clave", "clave", "Activo", activo)
         Return cadena
     End Function

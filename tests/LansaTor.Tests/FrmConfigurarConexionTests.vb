@@ -16,7 +16,7 @@ Public Class FrmConfigurarConexionTests
         Using ventana As New frmConfigurarConexion
             ventana.Show()
             ventana.txtServer.Text = "127.0.0.1,14330"
-            ventana.txtBd.Text = sucursal.Split(";"c)(1).Split("="c)(1)
+            ventana.txtBd.Text = New SqlClient.SqlConnectionStringBuilder(sucursal).InitialCatalog
             ventana.txtUser.Text = "sa"
             ventana.txtPassword.Text = "clave"
             Assert.Equal({"CONEXION: éxitosa con la base de datos."}, ResponderMensajes(Sub() ventana.cmdProbar.PerformClick()))
