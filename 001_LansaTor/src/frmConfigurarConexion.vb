@@ -60,7 +60,7 @@ Public Class frmConfigurarConexion
         Me.Close()
     End Sub
 
-    Private Sub DataGridView1_CellContentDoubleClick(sender As Object, e As DataGridViewCellEventArgs) Handles DataGridView1.CellContentDoubleClick
+    Private Sub DataGridView1_CellContentDoubleClick(sender As Object, e As DataGridViewCellEventArgs) Handles DataGridView1.CellContentDoubleClick, DataGridView1.CellDoubleClick
         If DataGridView1.SelectedRows.Count > 0 Then
             ' With FullRowSelect and MultiSelect off, at most one row is selected.
             txtId.Text = DataGridView1.SelectedRows(0).Cells(0).Value

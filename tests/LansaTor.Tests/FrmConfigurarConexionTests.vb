@@ -1,8 +1,8 @@
 Public Class FrmConfigurarConexionTests
 
-    ''' <summary>A double-click on a row of the grid, as the user makes it to load a branch.</summary>
+    ''' <summary>A double-click on a row of the grid, raised as Mono's grid raises it (CellDoubleClick only).</summary>
     Private Sub DobleClic(grid As DataGridView, fila As Integer)
-        Dim metodo = GetType(DataGridView).GetMethod("OnCellContentDoubleClick", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
+        Dim metodo = GetType(DataGridView).GetMethod("OnCellDoubleClick", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
         metodo.Invoke(grid, New Object() {New DataGridViewCellEventArgs(1, fila)})
     End Sub
 
