@@ -5,8 +5,9 @@ Module ModuleInternet
     Function Descargar_Archivo(Url As String, Path_Destino As String) As Boolean
 
         Try
-            Dim Cliente As New WebClient
-            Cliente.DownloadFile(Url, Path_Destino)
+            Using Cliente As New WebClient
+                Cliente.DownloadFile(Url, Path_Destino)
+            End Using
             Return True
         Catch ex As Exception
             Return False

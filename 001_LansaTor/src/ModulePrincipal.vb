@@ -380,7 +380,7 @@ Module ModulePrincipal
     End Sub
 
     Public Function GenerarNumeroAleatorioSin() As Integer
-        Dim Aleatorio As New Random
+        Static Aleatorio As New Random
         Return CInt(Mid(Convert.ToString(Aleatorio.Next()), 1, 5))
     End Function
 

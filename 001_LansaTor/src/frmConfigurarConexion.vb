@@ -35,7 +35,7 @@ Public Class frmConfigurarConexion
                     DataGridView1.Rows(DataGridView1.Rows.Count - 1).Cells(5).Value = tabla.Rows(i)("Clave")
                     ' Activo is normalised to the text "0" or "1", and a DBNull counts as "0". The
                     ' double-click handler compares against "1".
-                    DataGridView1.Rows(DataGridView1.Rows.Count - 1).Cells(6).Value = IIf(IsDBNull(tabla.Rows(i)("Activo")), "0", IIf(tabla.Rows(i)("Activo") = False, "0", "1"))
+                    DataGridView1.Rows(DataGridView1.Rows.Count - 1).Cells(6).Value = If(IsDBNull(tabla.Rows(i)("Activo")), "0", IIf(tabla.Rows(i)("Activo") = False, "0", "1"))
                 Else
                     ' After Rows.Clear the grid is empty, so the first record always takes this
                     ' branch and is written through CurrentRow. Later records are written by last
@@ -48,7 +48,7 @@ Public Class frmConfigurarConexion
                     DataGridView1.CurrentRow.Cells(3).Value = tabla.Rows(i)("BaseDatos")
                     DataGridView1.CurrentRow.Cells(4).Value = tabla.Rows(i)("Usuario")
                     DataGridView1.CurrentRow.Cells(5).Value = tabla.Rows(i)("Clave")
-                    DataGridView1.CurrentRow.Cells(6).Value = IIf(IsDBNull(tabla.Rows(i)("Activo")), "0", IIf(tabla.Rows(i)("Activo") = False, "0", "1"))
+                    DataGridView1.CurrentRow.Cells(6).Value = If(IsDBNull(tabla.Rows(i)("Activo")), "0", IIf(tabla.Rows(i)("Activo") = False, "0", "1"))
                 End If
 
             Next

@@ -110,6 +110,8 @@ Partial Public Class frmPrincipal
                 Dim response = CType(request.GetResponse(), HttpWebResponse)
                 reader = New StreamReader(response.GetResponseStream())
                 strHTML = reader.ReadToEnd()
+                reader.Close()
+                response.Close()
                 ' A reply that is not a JSON object throws here and is logged by the Catch.
                 Dim lo As JObject = JObject.Parse(strHTML)
                 ' Only "COD_000" in "success" counts as accepted. Any other value logs the
@@ -248,6 +250,8 @@ Partial Public Class frmPrincipal
                 Dim response = CType(request.GetResponse(), HttpWebResponse)
                 reader = New StreamReader(response.GetResponseStream())
                 strHTML = reader.ReadToEnd()
+                reader.Close()
+                response.Close()
                 Dim lo As JObject = JObject.Parse(strHTML)
 
                 If lo("success") = "COD_000" Then

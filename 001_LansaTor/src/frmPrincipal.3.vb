@@ -68,6 +68,8 @@ Partial Public Class frmPrincipal
                 Dim respuesta2 As HttpWebResponse = request2.GetResponse
                 readText2 = New StreamReader(respuesta2.GetResponseStream())
                 jsonText2 = readText2.ReadToEnd
+                readText2.Close()
+                respuesta2.Close()
                 ' A body that is not a JSON object makes JObject.Parse throw into the Catch.
                 Dim jsonResponse2 As JObject = JObject.Parse(jsonText2)
                 ' Only "COD_000" in "success" counts as uploaded. Any other value logs the
@@ -142,6 +144,8 @@ Partial Public Class frmPrincipal
                 Dim respuesta2 As HttpWebResponse = request2.GetResponse
                 readText2 = New StreamReader(respuesta2.GetResponseStream())
                 jsonText2 = readText2.ReadToEnd
+                readText2.Close()
+                respuesta2.Close()
                 Dim jsonResponse2 As JObject = JObject.Parse(jsonText2)
                 ' This uses the same success rule as the purchase upload, where only "COD_000"
                 ' logs the SAITEMCOM upload.

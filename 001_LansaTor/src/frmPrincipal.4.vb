@@ -101,14 +101,22 @@ Partial Public Class frmPrincipal
                '-Lee los datos de la respuesta
 
                salida = reader.ReadToEnd
+               reader.Close()
+               _respone.Close()
 
-               ' The response body is read but never inspected here, so any reply without an HTTP
-               ' error is logged as a successful upload. Doubling single quotes keeps a quote
-               ' inside LicSucursal from closing the SQL literal. Fecha is written as day-first
-               ' text with a 24-hour clock.
-               BaseDatos.HacerQuery(
+               ' Only COD_000 in "success" is logged as a successful upload; any other reply logs
+               ' the server's mensaje. Doubling single quotes keeps a quote inside LicSucursal from
+               ' closing the SQL literal. Fecha is written as day-first text with a 24-hour clock.
+               Dim json As JObject = JObject.Parse(salida)
+               If json("success") = "COD_000" Then
+                  BaseDatos.HacerQuery(
                                     "INSERT INTO RalbeNia_Log (Descripcion,Fecha) VALUES " +
                                     "('" & Replace(LicSucursal, "'", "''") & " | UPLOAD TABLA SACONF','" & Format(DateTime.Now, "dd/MM/yyyy HH:mm:ss") & "')", CadenaConex)
+               Else
+                  BaseDatos.HacerQuery(
+                                    "INSERT INTO RalbeNia_Log (Descripcion,Fecha) VALUES " +
+                                    "('" & Replace(json("mensaje").ToString, "'", "''") & "' ,'" & Format(DateTime.Now, "dd/MM/yyyy HH:mm:ss") & "')", CadenaConex)
+               End If
 
             Catch ex As Exception
                ' Only the exception message is kept, with no table or license, so failures from
@@ -213,6 +221,8 @@ Partial Public Class frmPrincipal
 
             '-Lee los datos de la respuesta
             salida = reader.ReadToEnd
+            reader.Close()
+            _respone.Close()
 
             '''''''''''''''''''''''''''''''''''''
             ' Si hubo error, lo agregamos al log
@@ -339,6 +349,8 @@ Partial Public Class frmPrincipal
 
             '-Lee los datos de la respuesta
             salida = reader.ReadToEnd
+            reader.Close()
+            _respone.Close()
 
             '''''''''''''''''''''''''''''''''''''
             ' Si hubo error, lo agregamos al log
@@ -454,6 +466,8 @@ Partial Public Class frmPrincipal
 
             '-Lee los datos de la respuesta
             salida = reader.ReadToEnd
+            reader.Close()
+            _respone.Close()
 
             '''''''''''''''''''''''''''''''''''''
             ' Si hubo error, lo agregamos al log
@@ -556,6 +570,8 @@ Partial Public Class frmPrincipal
 
             '-Lee los datos de la respuesta
             salida = reader.ReadToEnd
+            reader.Close()
+            _respone.Close()
 
             '''''''''''''''''''''''''''''''''''''
             ' Si hubo error, lo agregamos al log

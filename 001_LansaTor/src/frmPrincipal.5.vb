@@ -72,6 +72,8 @@ Partial Public Class frmPrincipal
                 Dim resp As HttpWebResponse = CType(request.GetResponse(), HttpWebResponse)
                 response = New StreamReader(resp.GetResponseStream())
                 respJSON = response.ReadToEnd()
+                response.Close()
+                resp.Close()
 
                 Dim res As JObject = JObject.Parse(respJSON)
                 ' Only "COD_000" in "success" counts as accepted. A missing "success" never
@@ -146,6 +148,8 @@ Partial Public Class frmPrincipal
                 Dim resp As HttpWebResponse = CType(request.GetResponse(), HttpWebResponse)
                 response = New StreamReader(resp.GetResponseStream())
                 respJSON = response.ReadToEnd()
+                response.Close()
+                resp.Close()
 
                 Dim res As JObject = JObject.Parse(respJSON)
                 If CStr(res("success")) = "COD_000" Then

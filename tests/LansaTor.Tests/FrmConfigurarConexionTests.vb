@@ -47,4 +47,15 @@ Public Class FrmConfigurarConexionTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub ABranchStoredWithoutActivoIsListedAsInactive()
+        Dim cadena As String = Principal()
+        Insertar(cadena, "RalbeNia_Suc", "Sucursal", "SIN ESTADO", "Activo", Nothing)
+        Insertar(cadena, "RalbeNia_Suc", "Sucursal", "OTRA", "Activo", Nothing)
+        Using ventana As New frmConfigurarConexion
+            ventana.Show()
+            Assert.Equal({"0", "0"}, ventana.DataGridView1.Rows.Cast(Of DataGridViewRow).Select(Function(f) f.Cells(6).Value))
+        End Using
+    End Sub
+
 End Class

@@ -47,8 +47,12 @@ Public Class FrmPrincipalTests
         Using ventana As frmPrincipal = Abrir()
             ventana.dtpInicio.Value = New Date(2026, 12, 1)
             ventana.dtpFin.Value = New Date(2026, 12, 3)
+            Dim servidor As Net.ServicePoint = Net.ServicePointManager.FindServicePoint(New Uri(UrlWebLocal))
+            Dim conexiones As Integer = servidor.CurrentConnections
             ventana.btnSincronizar.PerformClick()
             Assert.Equal(4, ventana.DataGridView1.Rows.Count)
+            ' Each upload gives its connection back, so the four posts need at most one more.
+            Assert.InRange(servidor.CurrentConnections, 0, conexiones + 1)
         End Using
 
         For Each endpoint In {"SafactWs", "SaitemfacWs", "SacompWs", "SaitemcomWs"}
