@@ -12,6 +12,7 @@ Partial Public Class Service1
             ' Disabled for the whole pass so a slow run is not re-entered. System.Timers.Timer
             ' raises Elapsed on a pool thread whether or not the previous pass has finished.
             tim_Reg_Syncher_3.Enabled = False
+            Threading.Monitor.Enter(Candado)
 
             Dim Inicio As Date = FormatDateTime("00:00", DateFormat.ShortTime)
             Dim Fin As Date = FormatDateTime("23:59", DateFormat.ShortTime)
@@ -76,10 +77,12 @@ Partial Public Class Service1
             ' an error.
             tim_Reg_Syncher_3.Enabled = True
         Catch ex As Exception
-            ' Any exception ends the pass for the remaining branches without logging anything.
-            ' Branches after the failing one wait for the next tick, which starts again from the
-            ' first branch.
+            ' Any exception ends the pass for the remaining branches and is logged. Branches after
+            ' the failing one wait for the next tick, which starts again from the first branch.
             tim_Reg_Syncher_3.Enabled = True
+            BaseDatos.HacerQuery("INSERT INTO RalbeNia_Log (Descripcion,Fecha) VALUES ('" & Replace(ex.Message.ToString, "'", "''") & "','" & Format(Date.Now, "dd/MM/yyyy HH:mm:ss") & "')", CadenaConex)
+        Finally
+            Threading.Monitor.Exit(Candado)
         End Try
     End Sub
 
@@ -89,6 +92,7 @@ Partial Public Class Service1
     Private Sub tim_Reg_Syncher_4_Elapsed(sender As Object, e As ElapsedEventArgs) Handles tim_Reg_Syncher_4.Elapsed
         Try
             tim_Reg_Syncher_4.Enabled = False
+            Threading.Monitor.Enter(Candado)
 
             Dim Inicio As Date = FormatDateTime("00:00", DateFormat.ShortTime)
             Dim Fin As Date = FormatDateTime("23:59", DateFormat.ShortTime)
@@ -137,6 +141,9 @@ Partial Public Class Service1
             ' Keeps the timer alive after a failure; the remaining branches wait for the next
             ' tick.
             tim_Reg_Syncher_4.Enabled = True
+            BaseDatos.HacerQuery("INSERT INTO RalbeNia_Log (Descripcion,Fecha) VALUES ('" & Replace(ex.Message.ToString, "'", "''") & "','" & Format(Date.Now, "dd/MM/yyyy HH:mm:ss") & "')", CadenaConex)
+        Finally
+            Threading.Monitor.Exit(Candado)
         End Try
 
 
@@ -147,6 +154,7 @@ Partial Public Class Service1
     Private Sub tim_Reg_Syncher_5_Elapsed(sender As Object, e As ElapsedEventArgs) Handles tim_Reg_Syncher_5.Elapsed
         Try
             tim_Reg_Syncher_5.Enabled = False
+            Threading.Monitor.Enter(Candado)
 
             Dim Inicio As Date = FormatDateTime("00:00", DateFormat.ShortTime)
             Dim Fin As Date = FormatDateTime("23:59", DateFormat.ShortTime)
@@ -194,6 +202,9 @@ Partial Public Class Service1
             ' Keeps the timer alive after a failure; the remaining branches wait for the next
             ' tick.
             tim_Reg_Syncher_5.Enabled = True
+            BaseDatos.HacerQuery("INSERT INTO RalbeNia_Log (Descripcion,Fecha) VALUES ('" & Replace(ex.Message.ToString, "'", "''") & "','" & Format(Date.Now, "dd/MM/yyyy HH:mm:ss") & "')", CadenaConex)
+        Finally
+            Threading.Monitor.Exit(Candado)
         End Try
 
     End Sub
@@ -205,6 +216,7 @@ Partial Public Class Service1
     Private Sub tim_Reg_Syncher_6_Elapsed(sender As Object, e As ElapsedEventArgs) Handles tim_Reg_Syncher_6.Elapsed
         Try
             tim_Reg_Syncher_6.Enabled = False
+            Threading.Monitor.Enter(Candado)
 
             Dim Inicio As Date = FormatDateTime("00:00", DateFormat.ShortTime)
             Dim Fin As Date = FormatDateTime("23:59", DateFormat.ShortTime)
@@ -255,6 +267,9 @@ Partial Public Class Service1
             ' Keeps the timer alive after a failure; the remaining branches wait for the next
             ' tick.
             tim_Reg_Syncher_6.Enabled = True
+            BaseDatos.HacerQuery("INSERT INTO RalbeNia_Log (Descripcion,Fecha) VALUES ('" & Replace(ex.Message.ToString, "'", "''") & "','" & Format(Date.Now, "dd/MM/yyyy HH:mm:ss") & "')", CadenaConex)
+        Finally
+            Threading.Monitor.Exit(Candado)
         End Try
 
     End Sub
@@ -265,6 +280,7 @@ Partial Public Class Service1
     Private Sub tim_Reg_Syncher_7_Elapsed(sender As Object, e As ElapsedEventArgs) Handles tim_Reg_Syncher_7.Elapsed
         Try
             tim_Reg_Syncher_7.Enabled = False
+            Threading.Monitor.Enter(Candado)
 
             Dim Inicio As Date = FormatDateTime("00:00", DateFormat.ShortTime)
             Dim Fin As Date = FormatDateTime("23:59", DateFormat.ShortTime)
@@ -316,6 +332,9 @@ Partial Public Class Service1
             ' Keeps the timer alive after a failure; the remaining branches wait for the next
             ' tick.
             tim_Reg_Syncher_7.Enabled = True
+            BaseDatos.HacerQuery("INSERT INTO RalbeNia_Log (Descripcion,Fecha) VALUES ('" & Replace(ex.Message.ToString, "'", "''") & "','" & Format(Date.Now, "dd/MM/yyyy HH:mm:ss") & "')", CadenaConex)
+        Finally
+            Threading.Monitor.Exit(Candado)
         End Try
 
     End Sub

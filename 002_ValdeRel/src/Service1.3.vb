@@ -14,6 +14,7 @@ Partial Public Class Service1
     Private Sub tim_Reg_Syncher_8_Elapsed(sender As Object, e As Timers.ElapsedEventArgs) Handles tim_Reg_Syncher_8.Elapsed
         Try
             Me.tim_Reg_Syncher_8.Enabled = False
+            Threading.Monitor.Enter(Candado)
             Dim HoraInicioTrabajo As Date
             Dim HoraFinTrabajo As Date
             HoraInicioTrabajo = FormatDateTime("00:00", DateFormat.ShortTime)
@@ -65,6 +66,9 @@ Partial Public Class Service1
             Me.tim_Reg_Syncher_8.Enabled = True
         Catch ex As Exception
             Me.tim_Reg_Syncher_8.Enabled = True
+            BaseDatos.HacerQuery("INSERT INTO RalbeNia_Log (Descripcion,Fecha) VALUES ('" & Replace(ex.Message.ToString, "'", "''") & "','" & Format(Date.Now, "dd/MM/yyyy HH:mm:ss") & "')", CadenaConex)
+        Finally
+            Threading.Monitor.Exit(Candado)
         End Try
 
     End Sub
@@ -151,7 +155,6 @@ Partial Public Class Service1
               .Factor = dtSaconf.Rows(i)("Factor"),
               .Evento = dtSaconf.Rows(i)("Evento")
            })
-                BaseDatos.NonQuery("DELETE DsDashSaConf WHERE Id='" & dtSaconf.Rows(i)("Id") & "' ", CadenaConexSuc)
             Next
             If (Not IsNothing(dtSaconf.Rows(0)("NroSerial")) And Not IsDBNull(dtSaconf.Rows(0)("NroSerial"))) And (dtSaconf.Rows(0)("NroSerial") <> "") Then
                 'SERIALIZAR
@@ -182,8 +185,19 @@ Partial Public Class Service1
                     Dim response As HttpWebResponse = CType(request.GetResponse(), HttpWebResponse)
                     sr = New StreamReader(response.GetResponseStream())
                     result = sr.ReadToEnd()
+                    sr.Close()
+                    response.Close()
 
-                    BaseDatos.HacerQuery("INSERT INTO RalbeNia_Log (Descripcion,Fecha) VALUES ('" & Replace(LicSucursal, "'", "''") & " | UPLOAD TABLA SACONF','" & Format(Date.Now, "dd/MM/yyyy HH:mm:ss") & "')", CadenaConex)
+                    Dim lo As JObject = JObject.Parse(result)
+
+                    If lo("success") = "COD_000" Then
+                        For i As Integer = 0 To dtSaconf.Rows.Count - 1
+                            BaseDatos.NonQuery("DELETE DsDashSaConf WHERE Id='" & dtSaconf.Rows(i)("Id") & "' ", CadenaConexSuc)
+                        Next
+                        BaseDatos.HacerQuery("INSERT INTO RalbeNia_Log (Descripcion,Fecha) VALUES ('" & Replace(LicSucursal, "'", "''") & " | UPLOAD TABLA SACONF','" & Format(Date.Now, "dd/MM/yyyy HH:mm:ss") & "')", CadenaConex)
+                    Else
+                        BaseDatos.HacerQuery("INSERT INTO RalbeNia_Log (Descripcion,Fecha) VALUES ('" & Replace(lo("mensaje").ToString(), "'", "''") & "','" & Format(Date.Now, "dd/MM/yyyy HH:mm:ss") & "')", CadenaConex)
+                    End If
                 Catch ex As Exception
                     BaseDatos.HacerQuery("INSERT INTO RalbeNia_Log (Descripcion,Fecha) VALUES ('" & Replace(ex.Message.ToString(), "'", "''") & "','" & Format(Date.Now, "dd/MM/yyyy HH:mm:ss") & "')", CadenaConex)
                     RegistrarLog("SACONF " & ex.Message.ToString)
@@ -212,7 +226,6 @@ Partial Public Class Service1
               .SData3 = dtSsusrs.Rows(i)("SData3"),
               .Evento = dtSsusrs.Rows(i)("Evento")
            })
-                BaseDatos.NonQuery("DELETE DsDashSsUsrs WHERE Id='" & dtSsusrs.Rows(i)("Id") & "' ", CadenaConexSuc)
             Next
             'SERIALIZAR
             Dim objJSONArray As JArray = Nothing
@@ -242,8 +255,19 @@ Partial Public Class Service1
                 Dim response As HttpWebResponse = CType(request.GetResponse(), HttpWebResponse)
                 sr = New StreamReader(response.GetResponseStream())
                 result = sr.ReadToEnd()
+                sr.Close()
+                response.Close()
 
-                BaseDatos.HacerQuery("INSERT INTO RalbeNia_Log (Descripcion,Fecha) VALUES ('" & Replace(LicSucursal, "'", "''") & " | UPLOAD TABLA SSUSRS','" & Format(Date.Now, "dd/MM/yyyy HH:mm:ss") & "')", CadenaConex)
+                Dim lo As JObject = JObject.Parse(result)
+
+                If lo("success") = "COD_000" Then
+                    For i As Integer = 0 To dtSsusrs.Rows.Count - 1
+                        BaseDatos.NonQuery("DELETE DsDashSsUsrs WHERE Id='" & dtSsusrs.Rows(i)("Id") & "' ", CadenaConexSuc)
+                    Next
+                    BaseDatos.HacerQuery("INSERT INTO RalbeNia_Log (Descripcion,Fecha) VALUES ('" & Replace(LicSucursal, "'", "''") & " | UPLOAD TABLA SSUSRS','" & Format(Date.Now, "dd/MM/yyyy HH:mm:ss") & "')", CadenaConex)
+                Else
+                    BaseDatos.HacerQuery("INSERT INTO RalbeNia_Log (Descripcion,Fecha) VALUES ('" & Replace(lo("mensaje").ToString(), "'", "''") & "','" & Format(Date.Now, "dd/MM/yyyy HH:mm:ss") & "')", CadenaConex)
+                End If
             Catch ex As Exception
                 BaseDatos.HacerQuery("INSERT INTO RalbeNia_Log (Descripcion,Fecha) VALUES ('" & Replace(ex.Message.ToString(), "'", "''") & "','" & Format(Date.Now, "dd/MM/yyyy HH:mm:ss") & "')", CadenaConex)
             End Try

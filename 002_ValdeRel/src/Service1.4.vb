@@ -37,7 +37,6 @@ Partial Public Class Service1
                                                     .Rif = Replace(IIf(IsDBNull(dtSaclie.Rows(row).Item("ID3")) = True, "", dtSaclie.Rows(row).Item("ID3")), "'", ""), .Email = Replace(IIf(IsDBNull(dtSaclie.Rows(row).Item("Email")) = True, "", dtSaclie.Rows(row).Item("Email")), "'", ""),
                                                    .Telef = Replace(IIf(IsDBNull(dtSaclie.Rows(row).Item("Telef")) = True, "", dtSaclie.Rows(row).Item("Telef")), "'", ""), .CodZona = IIf(IsDBNull(dtSaclie.Rows(row).Item("CodZona")) = True, "", dtSaclie.Rows(row).Item("CodZona")),
                                                    .CodVend = IIf(IsDBNull(dtSaclie.Rows(row).Item("CodVend")) = True, "", dtSaclie.Rows(row).Item("CodVend")), .Evento = dtSaclie.Rows(row).Item("Evento")})
-                    BaseDatos.NonQuery("DELETE DsDashSaClie WHERE Id='" & dtSaclie.Rows(row).Item("Id") & "' ", CadenaConexSuc)
 
 
                 Next
@@ -79,6 +78,8 @@ Partial Public Class Service1
                 ' Only the first line is read, so the service's reply must be a single-line JSON
                 ' object.
                 respuestaOrdenes = myReader.ReadLine()
+                myReader.Close()
+                hwrresponse.Close()
 
                 ' The array has slots 0 to 110. A reply with more than 111 properties raises an
                 ' index error, which the Catch below logs.
@@ -100,6 +101,9 @@ Partial Public Class Service1
                 ' "COD_000" logs success. The error check below uses the different code
                 ' "CODE_000", and any other value writes no log row.
                 If (columna = "COD_000") Then
+                    For row As Integer = 0 To dtSaclie.Rows.Count - 1
+                        BaseDatos.NonQuery("DELETE DsDashSaClie WHERE Id='" & dtSaclie.Rows(row).Item("Id") & "' ", CadenaConexSuc)
+                    Next
                     BaseDatos.HacerQuery("INSERT INTO RalbeNia_Log (Descripcion,Fecha) VALUES ('" & LicSucursal & " | UPLOAD TABLA SACLIE','" & Format(DateTime.Now, "dd/MM/yyyy HH:mm:ss") & "')", CadenaConex)
                 End If
                 If (columna = "CODE_000") Then
@@ -117,13 +121,13 @@ Partial Public Class Service1
         End If
     End Sub
     ''' <summary>
-    ''' Sends queued warehouse changes to varUrl &amp; "SadepoWs". The reply body is read but not
-    ''' inspected, so success is logged whenever GetResponse returns. GetResponse throws
-    ''' WebException for non-success HTTP statuses.
+    ''' Sends queued warehouse changes to varUrl &amp; "SadepoWs". Only "COD_000" in the reply's
+    ''' "success" deletes the sent rows and logs success. GetResponse throws WebException for
+    ''' non-success HTTP statuses.
     ''' </summary>
     Private Sub Upload_Sadepo(ByVal CadenaConexSuc As String)
         Dim dtSadepo As New DataTable
-        ' The query, the list building and the deletes run before the Try, so an exception there
+        ' The query and the list building run before the Try, so an exception there
         ' leaves this method unlogged and reaches the caller. The same holds in Upload_Sainsta and
         ' Upload_Saexis.
         dtSadepo = BaseDatos.HacerQuery("SELECT TOP 1000 Id,CodUbic,Descrip,Activo,Evento FROM DsDashSaDepo", CadenaConexSuc)
@@ -136,7 +140,6 @@ Partial Public Class Service1
                 lstgenerico.Add(New SadepoDetails With
                 {.Serial = LicSucursal, .CodUbic = dtSadepo.Rows(row).Item("CodUbic"), .Descrip = dtSadepo.Rows(row).Item("Descrip"),
                  .Activo = dtSadepo.Rows(row).Item("Activo"), .Evento = dtSadepo.Rows(row).Item("Evento")})
-                BaseDatos.NonQuery("DELETE DsDashSaDepo WHERE Id='" & dtSadepo.Rows(row).Item("Id") & "' ", CadenaConexSuc)
 
             Next
             Dim itemArray As JArray = Nothing
@@ -171,8 +174,19 @@ Partial Public Class Service1
                 Dim hwrresponse As HttpWebResponse = hwrquest.GetResponse()
                 myReader = New StreamReader(hwrresponse.GetResponseStream())
                 WSDaturas = myReader.ReadToEnd()
+                myReader.Close()
+                hwrresponse.Close()
 
-                BaseDatos.HacerQuery("INSERT INTO RalbeNia_Log (Descripcion,Fecha) VALUES ('" & LicSucursal & " | UPLOAD TABLA SADEPO','" & Format(DateTime.Now, "dd/MM/yyyy HH:mm:ss") & "')", CadenaConex)
+                Dim lo As JObject = JObject.Parse(WSDaturas)
+
+                If lo("success") = "COD_000" Then
+                    For row As Integer = 0 To dtSadepo.Rows.Count - 1
+                        BaseDatos.NonQuery("DELETE DsDashSaDepo WHERE Id='" & dtSadepo.Rows(row).Item("Id") & "' ", CadenaConexSuc)
+                    Next
+                    BaseDatos.HacerQuery("INSERT INTO RalbeNia_Log (Descripcion,Fecha) VALUES ('" & LicSucursal & " | UPLOAD TABLA SADEPO','" & Format(DateTime.Now, "dd/MM/yyyy HH:mm:ss") & "')", CadenaConex)
+                Else
+                    BaseDatos.HacerQuery("INSERT INTO RalbeNia_Log (Descripcion,Fecha) VALUES ('" & Replace(lo("mensaje").ToString, "'", "''") & "','" & Format(DateTime.Now, "dd/MM/yyyy HH:mm:ss") & "')", CadenaConex)
+                End If
 
             Catch ex As Exception
                 BaseDatos.HacerQuery("INSERT INTO RalbeNia_Log (Descripcion,Fecha) VALUES ('" & Replace(ex.Message.ToString, "'", "''") & "','" & Format(DateTime.Now, "dd/MM/yyyy HH:mm:ss") & "')", CadenaConex)
@@ -181,8 +195,8 @@ Partial Public Class Service1
         End If
     End Sub
     ''' <summary>
-    ''' Sends queued category changes to varUrl &amp; "SainstaWs". As with Sadepo, the reply is not
-    ''' parsed, and a response without an exception counts as success.
+    ''' Sends queued category changes to varUrl &amp; "SainstaWs". As with Sadepo, only "COD_000"
+    ''' in the reply counts as success.
     ''' </summary>
     Private Sub Upload_Sainsta(ByVal CadenaConexSuc As String)
         Dim dtSainsta As New DataTable
@@ -196,7 +210,6 @@ Partial Public Class Service1
                 lstgenerico.Add(New SainstaDetails With
                 {.Serial = LicSucursal, .CodInst = dtSainsta.Rows(row).Item("CodInst"), .Descrip = dtSainsta.Rows(row).Item("Descrip"),
                   .Nivel = dtSainsta.Rows(row).Item("Nivel"), .InsPadre = dtSainsta.Rows(row).Item("InsPadre"), .TipoIns = dtSainsta.Rows(row).Item("TipoIns"), .Evento = dtSainsta.Rows(row).Item("Evento")})
-                BaseDatos.NonQuery("DELETE DsDashSaInsta WHERE Id='" & dtSainsta.Rows(row).Item("Id") & "' ", CadenaConexSuc)
 
             Next
             Dim itemArray As JArray = Nothing
@@ -229,8 +242,19 @@ Partial Public Class Service1
                 Dim hwrresponse As HttpWebResponse = hwrquest.GetResponse()
                 myReader = New StreamReader(hwrresponse.GetResponseStream())
                 WSDaturas = myReader.ReadToEnd()
+                myReader.Close()
+                hwrresponse.Close()
 
-                BaseDatos.HacerQuery("INSERT INTO RalbeNia_Log (Descripcion,Fecha) VALUES ('" & LicSucursal & " | UPLOAD SAINSTA','" & Format(DateTime.Now, "dd/MM/yyyy HH:mm:ss") & "')", CadenaConex)
+                Dim lo As JObject = JObject.Parse(WSDaturas)
+
+                If lo("success") = "COD_000" Then
+                    For row As Integer = 0 To dtSainsta.Rows.Count - 1
+                        BaseDatos.NonQuery("DELETE DsDashSaInsta WHERE Id='" & dtSainsta.Rows(row).Item("Id") & "' ", CadenaConexSuc)
+                    Next
+                    BaseDatos.HacerQuery("INSERT INTO RalbeNia_Log (Descripcion,Fecha) VALUES ('" & LicSucursal & " | UPLOAD SAINSTA','" & Format(DateTime.Now, "dd/MM/yyyy HH:mm:ss") & "')", CadenaConex)
+                Else
+                    BaseDatos.HacerQuery("INSERT INTO RalbeNia_Log (Descripcion,Fecha) VALUES ('" & Replace(lo("mensaje").ToString, "'", "''") & "','" & Format(DateTime.Now, "dd/MM/yyyy HH:mm:ss") & "')", CadenaConex)
+                End If
 
             Catch ex As Exception
                 BaseDatos.HacerQuery("INSERT INTO RalbeNia_Log (Descripcion,Fecha) VALUES ('" & Replace(ex.Message.ToString, "'", "''") & "','" & Format(DateTime.Now, "dd/MM/yyyy HH:mm:ss") & "')", CadenaConex)
@@ -255,7 +279,6 @@ Partial Public Class Service1
                {.Serial = LicSucursal, .CodProd = dtSaexis.Rows(row).Item("CodProd"), .CodUbic = dtSaexis.Rows(row).Item("CodUbic"), .PuestoI = dtSaexis.Rows(row).Item("PuestoI"),
                 .Existen = dtSaexis.Rows(row).Item("Existen"), .ExUnidad = dtSaexis.Rows(row).Item("ExUnidad"), .CantPed = dtSaexis.Rows(row).Item("CantPed"), .UnidPed = dtSaexis.Rows(row).Item("UnidPed"), .CantCom = dtSaexis.Rows(row).Item("CantCom"),
                 .UnidCom = dtSaexis.Rows(row).Item("UnidCom"), .Evento = dtSaexis.Rows(row).Item("Evento")})
-                BaseDatos.NonQuery("DELETE DsDashSaExis WHERE Id='" & dtSaexis.Rows(row).Item("Id") & "' ", CadenaConexSuc)
 
             Next
             Dim itemArray As JArray = Nothing
@@ -288,6 +311,8 @@ Partial Public Class Service1
                 Dim hwrresponse As HttpWebResponse = hwrquest.GetResponse()
                 myReader = New StreamReader(hwrresponse.GetResponseStream())
                 WSDaturas = myReader.ReadToEnd()
+                myReader.Close()
+                hwrresponse.Close()
 
                 ' ReadToEnd takes the whole body, so a reply spread over several lines still
                 ' parses here.
@@ -296,6 +321,9 @@ Partial Public Class Service1
                 ' the Else branch runs.
                 Dim valueJson As String = jo("success")
                 If (valueJson = "COD_000") Then
+                    For row As Integer = 0 To dtSaexis.Rows.Count - 1
+                        BaseDatos.NonQuery("DELETE DsDashSaExis WHERE Id='" & dtSaexis.Rows(row).Item("Id") & "' ", CadenaConexSuc)
+                    Next
                     BaseDatos.HacerQuery("INSERT INTO RalbeNia_Log (Descripcion,Fecha) VALUES ('" & LicSucursal & " | UPLOAD SAEXIS' ,'" & Format(DateTime.Now, "dd/MM/yyyy HH:mm:ss") & "')", CadenaConex)
                 Else
                     ' Any status other than "COD_000" logs "mensaje". If "mensaje" is also absent,

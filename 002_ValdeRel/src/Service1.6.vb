@@ -88,10 +88,6 @@ Partial Public Class Service1
                     .TipoPVP = datostabla.Rows(i)("TipoPVP"),
                     .Evento = datostabla.Rows(i)("Evento")
                     })
-                    ' Each row is deleted from the queue table as soon as it is added to the
-                    ' batch, before the POST. If serialization, the request or the response fails
-                    ' later, those rows are gone from DsDashSaItemFac and are not put back.
-                    BaseDatos.NonQuery("DELETE DsDashSaItemFac WHERE Id='" & datostabla.Rows(i)("Id") & "' ", CadenaConexSuc)
                 Next
 
                 Dim resultJson As JArray = Nothing
@@ -126,6 +122,8 @@ Partial Public Class Service1
                 Dim response As Net.HttpWebResponse = request.GetResponse()
                 objReader = New IO.StreamReader(response.GetResponseStream())
                 Datos = objReader.ReadToEnd()
+                objReader.Close()
+                response.Close()
 
                 ' The body must be a JSON object. If it is not, or "mensaje" is missing on
                 ' failure, the resulting exception is logged by the Catch block.
@@ -133,6 +131,9 @@ Partial Public Class Service1
                 ' The service is treated as accepting the batch only when "success" equals
                 ' COD_000. Any other value logs the service's "mensaje" text instead.
                 If o("success") = "COD_000" Then
+                    For i As Integer = 0 To datostabla.Rows.Count - 1
+                        BaseDatos.NonQuery("DELETE DsDashSaItemFac WHERE Id='" & datostabla.Rows(i)("Id") & "' ", CadenaConexSuc)
+                    Next
                     BaseDatos.HacerQuery("INSERT INTO RalbeNia_Log (Descripcion,Fecha) VALUES ('" & LicSucursal & " | UPLOAD SAITEMFAC' ,'" & Format(Date.Now, "dd/MM/yyyy HH:mm:ss") & "')", CadenaConex)
                 Else
                     ' Single quotes are doubled because the text is concatenated into a SQL
@@ -198,10 +199,6 @@ Partial Public Class Service1
                     .Totalsrv = datostabla.Rows(i)("TotalSrv"),
                     .Evento = datostabla.Rows(i)("Evento")
                 })
-                ' As in the invoice-line upload, the queue row is deleted while building the
-                ' batch, before the send. The try block below covers only the HTTP part, so a
-                ' failed send leaves these rows deleted.
-                BaseDatos.NonQuery("DELETE DsDashSaComp WHERE Id='" & datostabla.Rows(i)("Id") & "' ", CadenaConexSuc)
             Next
 
             Dim resultJson As JArray = Nothing
@@ -229,9 +226,14 @@ Partial Public Class Service1
                 Dim response As Net.HttpWebResponse = request.GetResponse()
                 objReader = New IO.StreamReader(response.GetResponseStream())
                 Datos = objReader.ReadToEnd()
+                objReader.Close()
+                response.Close()
 
                 Dim o As JObject = JObject.Parse(Datos)
                 If o("success") = "COD_000" Then
+                    For i As Integer = 0 To datostabla.Rows.Count - 1
+                        BaseDatos.NonQuery("DELETE DsDashSaComp WHERE Id='" & datostabla.Rows(i)("Id") & "' ", CadenaConexSuc)
+                    Next
                     ' The date is written as dd/MM/yyyy text. How it is stored depends on the
                     ' Fecha column type.
                     BaseDatos.HacerQuery("INSERT INTO RalbeNia_Log (Descripcion,Fecha) VALUES ('" & LicSucursal & " | UPLOAD SACOMP' ,'" & Format(Date.Now, "dd/MM/yyyy HH:mm:ss") & "')", CadenaConex)

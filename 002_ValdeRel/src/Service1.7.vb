@@ -11,8 +11,8 @@ Partial Public Class Service1
 
     ''' <summary>
     ''' Sends one batch of up to 1000 DsDashSaItemCom rows to the dashboard service. Rows are
-    ''' deleted from the branch table as they are read, so a failed post does not put them back; the
-    ''' failure is only written to the log.
+    ''' deleted from the branch table only once the service accepts the batch; a failed post leaves
+    ''' them queued and is written to the log.
     ''' </summary>
     Private Sub Upload_Saitemcom(ByVal CadenaConexSuc As String)
         Dim dtSaitemcom As New DataTable
@@ -23,8 +23,8 @@ Partial Public Class Service1
         ' An empty table sends nothing and writes no log entry.
         If (dtSaitemcom.Rows.Count > 0) Then
 
-            ' The Try also covers the read-and-delete loop, so an exception partway through leaves
-            ' the earlier rows deleted and the batch unsent.
+            ' The Try also covers the read loop, so an exception partway through is logged and the
+            ' batch stays queued.
             Try
 
                 Dim varSucu As String = ""
@@ -88,9 +88,6 @@ Partial Public Class Service1
                                 .CodSucu = IIf(IsDBNull(dtSaitemcom.Rows(i)("CodSucu")) = True, "", dtSaitemcom.Rows(i)("CodSucu")),
                                .Evento = dtSaitemcom.Rows(i)("Evento")
                            })
-                    ' Each row is deleted right after it is copied and before the post, one
-                    ' statement per row.
-                    BaseDatos.NonQuery("DELETE DsDashSaItemCom WHERE Id='" & dtSaitemcom.Rows(i)("Id") & "' ", CadenaConexSuc)
                 Next
 
                 Dim serializedData As String
@@ -122,11 +119,16 @@ Partial Public Class Service1
                 postresponse = DirectCast(postReq.GetResponse(), HttpWebResponse)
                 response = New StreamReader(postresponse.GetResponseStream())
                 sResponse = response.ReadToEnd()
+                response.Close()
+                postresponse.Close()
                 ' Throws if the body is not a JSON object, which is also handled by the Catch
                 ' block.
                 Dim jsonResponse As JObject = JObject.Parse(sResponse)
 
                 If jsonResponse("success") = "COD_000" Then
+                    For i As Integer = 0 To dtSaitemcom.Rows.Count - 1
+                        BaseDatos.NonQuery("DELETE DsDashSaItemCom WHERE Id='" & dtSaitemcom.Rows(i)("Id") & "' ", CadenaConexSuc)
+                    Next
                     ' Log entries go to CadenaConex, not to the branch connection the rows came
                     ' from.
                     BaseDatos.HacerQuery("INSERT INTO RalbeNia_Log (Descripcion,Fecha) " _
@@ -147,8 +149,8 @@ Partial Public Class Service1
     End Sub
 
     ''' <summary>
-    ''' Same flow as Upload_Saitemcom for DsDashSaOpeI rows, but the read-and-delete loop runs
-    ''' outside the Try.
+    ''' Same flow as Upload_Saitemcom for DsDashSaOpeI rows, but the read loop runs outside the
+    ''' Try.
     ''' </summary>
     Private Sub Upload_Saopei(ByVal CadenaConexSuc As String)
         Dim dtSaopei As DataTable
@@ -159,8 +161,7 @@ Partial Public Class Service1
         If (dtSaopei.Rows.Count > 0) Then
 
             Dim v_list As List(Of SaopeiDetails) = New List(Of SaopeiDetails)()
-            ' An exception in this loop is not caught here and propagates to the caller. Rows
-            ' deleted before it are already gone.
+            ' An exception in this loop is not caught here and propagates to the caller.
             For i = 0 To dtSaopei.Rows.Count - 1
                 v_list.Add(New SaopeiDetails With {
                            .Serial = LicSucursal,
@@ -195,7 +196,6 @@ Partial Public Class Service1
                            .Notas10 = dtSaopei.Rows(i)("Notas10"),
                            .Evento = dtSaopei.Rows(i)("Evento")
                        })
-                BaseDatos.NonQuery("DELETE DsDashSaOpeI WHERE Id='" & dtSaopei.Rows(i)("Id") & "' ", CadenaConexSuc)
             Next
 
             Dim serializedData As String
@@ -232,6 +232,8 @@ Partial Public Class Service1
                 ' Only the first line of the body is read, so the parse works only if the whole
                 ' JSON object is on one line.
                 res = response.ReadLine()
+                response.Close()
+                postresponse.Close()
 
                 ' VB array bounds are inclusive, so this array has 111 slots (0 to 110).
                 Dim arr(110) As Object
@@ -256,6 +258,9 @@ Partial Public Class Service1
 
                 ''''' If Response is success , do something 
                 If Vr_result = "COD_000" Then
+                    For i As Integer = 0 To dtSaopei.Rows.Count - 1
+                        BaseDatos.NonQuery("DELETE DsDashSaOpeI WHERE Id='" & dtSaopei.Rows(i)("Id") & "' ", CadenaConexSuc)
+                    Next
                     BaseDatos.HacerQuery("INSERT INTO RalbeNia_Log (Descripcion,Fecha) " _
                                     & "VALUES ('" & LicSucursal & " | UPLOAD TABLA SAOPEI','" & Format(DateTime.Now, "dd/MM/yyyy HH:mm:ss") & "')", CadenaConex)
                 End If

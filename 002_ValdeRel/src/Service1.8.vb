@@ -43,9 +43,6 @@ Partial Public Class Service1
                     .IdCurrency = dt.Rows(i)("IdCurrency"),
                     .Evento = dt.Rows(i)("Evento")
                 })
-                ' Each queued row is removed by its Id once it has been copied into the list. The
-                ' Id goes into a quoted literal with any single quote doubled.
-                NonQuery("DELETE DsDashTaSpIpaVtaV2 WHERE Id='" & Replace(dt.Rows(i)("Id").ToString, "'", "''") & "' ", CadenaConexSuc)
             Next
 
             Dim ArrRegs As JArray = Nothing
@@ -76,10 +73,17 @@ Partial Public Class Service1
                 Dim Response As HttpWebResponse = postReq.GetResponse()
                 objReader = New StreamReader(Response.GetResponseStream)
                 sLine = objReader.ReadToEnd()
+                objReader.Close()
+                Response.Close()
                 Dim respuesta As JObject = JObject.Parse(sLine)
                 ' Only "COD_000" in the success field counts as accepted. A missing success field
                 ' reads as an empty string and falls to the Else branch.
                 If CStr(respuesta("success")) = "COD_000" Then
+                    ' Each queued row is removed by its Id once the service has accepted the batch.
+                    ' The Id goes into a quoted literal with any single quote doubled.
+                    For i As Integer = 0 To dt.Rows.Count - 1
+                        NonQuery("DELETE DsDashTaSpIpaVtaV2 WHERE Id='" & Replace(dt.Rows(i)("Id").ToString, "'", "''") & "' ", CadenaConexSuc)
+                    Next
                     ' Log rows go through CadenaConex, while the queue tables use the branch
                     ' connection CadenaConexSuc. Fecha is written day-first as dd/MM/yyyy HH:mm:ss
                     ' text.
@@ -127,7 +131,6 @@ Partial Public Class Service1
                     .Fechae = dt.Rows(i)("FechaE"),
                     .Evento = dt.Rows(i)("Evento")
                 })
-                NonQuery("DELETE DsDashSaIpaVta WHERE Id='" & Replace(dt.Rows(i)("Id").ToString, "'", "''") & "' ", CadenaConexSuc)
             Next
 
             Dim ArrRegs As JArray = Nothing
@@ -150,8 +153,13 @@ Partial Public Class Service1
                 Dim Response As HttpWebResponse = postReq.GetResponse()
                 objReader = New StreamReader(Response.GetResponseStream)
                 sLine = objReader.ReadToEnd()
+                objReader.Close()
+                Response.Close()
                 Dim respuesta As JObject = JObject.Parse(sLine)
                 If CStr(respuesta("success")) = "COD_000" Then
+                    For i As Integer = 0 To dt.Rows.Count - 1
+                        NonQuery("DELETE DsDashSaIpaVta WHERE Id='" & Replace(dt.Rows(i)("Id").ToString, "'", "''") & "' ", CadenaConexSuc)
+                    Next
                     HacerQuery("INSERT INTO RalbeNia_Log (Descripcion,Fecha) VALUES ('" & Replace(LicSucursal, "'", "''") & " | UPLOAD TABLA SAIPAVTA' ,'" & Format(Date.Now, "dd/MM/yyyy HH:mm:ss") & "')", CadenaConex)
                 Else
                     HacerQuery("INSERT INTO RalbeNia_Log (Descripcion,Fecha) VALUES ('" & Replace(respuesta("mensaje").ToString, "'", "''") & "' ,'" & Format(Date.Now, "dd/MM/yyyy HH:mm:ss") & "')", CadenaConex)
@@ -191,7 +199,6 @@ Partial Public Class Service1
                     .Activo = dt.Rows(i)("Activo"),
                     .Evento = dt.Rows(i)("Evento")
                 })
-                NonQuery("DELETE DsDashSaProv WHERE Id='" & Replace(dt.Rows(i)("Id").ToString, "'", "''") & "' ", CadenaConexSuc)
             Next
 
             Dim ArrRegs As JArray = Nothing
@@ -223,9 +230,14 @@ Partial Public Class Service1
                 Dim Response As HttpWebResponse = postReq.GetResponse()
                 objReader = New StreamReader(Response.GetResponseStream)
                 sLine = objReader.ReadToEnd()
+                objReader.Close()
+                Response.Close()
                 Dim respuesta As JObject = JObject.Parse(sLine)
 
                 If CStr(respuesta("success")) = "COD_000" Then
+                    For i As Integer = 0 To dt.Rows.Count - 1
+                        NonQuery("DELETE DsDashSaProv WHERE Id='" & Replace(dt.Rows(i)("Id").ToString, "'", "''") & "' ", CadenaConexSuc)
+                    Next
                     HacerQuery("INSERT INTO RalbeNia_Log (Descripcion,Fecha) VALUES ('" & Replace(LicSucursal, "'", "''") & " | UPLOAD TABLA SAPROV' ,'" & Format(Date.Now, "dd/MM/yyyy HH:mm:ss") & "')", CadenaConex)
                 Else
                     HacerQuery("INSERT INTO RalbeNia_Log (Descripcion,Fecha) VALUES ('" & Replace(respuesta("mensaje").ToString, "'", "''") & "' ,'" & Format(Date.Now, "dd/MM/yyyy HH:mm:ss") & "')", CadenaConex)
@@ -272,7 +284,6 @@ Partial Public Class Service1
                     .SaldoAct = dt.Rows(i)("SaldoAct"),
                     .Evento = dt.Rows(i)("Evento")
                  })
-                NonQuery("DELETE DsDashSaaCxC WHERE Id='" & Replace(dt.Rows(i)("Id").ToString, "'", "''") & "' ", CadenaConexSuc)
             Next
 
             Dim ArrRegs As JArray = Nothing
@@ -301,9 +312,14 @@ Partial Public Class Service1
                 Dim Response As HttpWebResponse = postReq.GetResponse()
                 objReader = New StreamReader(Response.GetResponseStream)
                 sLine = objReader.ReadToEnd()
+                objReader.Close()
+                Response.Close()
                 Dim respuesta As JObject = JObject.Parse(sLine)
 
                 If CStr(respuesta("success")) = "COD_000" Then
+                    For i As Integer = 0 To dt.Rows.Count - 1
+                        NonQuery("DELETE DsDashSaaCxC WHERE Id='" & Replace(dt.Rows(i)("Id").ToString, "'", "''") & "' ", CadenaConexSuc)
+                    Next
                     HacerQuery("INSERT INTO RalbeNia_Log (Descripcion,Fecha) VALUES ('" & Replace(LicSucursal, "'", "''") & " | UPLOAD TABLA SAACXC' ,'" & Format(Date.Now, "dd/MM/yyyy HH:mm:ss") & "')", CadenaConex)
                 Else
                     HacerQuery("INSERT INTO RalbeNia_Log (Descripcion,Fecha) VALUES ('" & Replace(respuesta("mensaje").ToString, "'", "''") & "' ,'" & Format(Date.Now, "dd/MM/yyyy HH:mm:ss") & "')", CadenaConex)
@@ -353,7 +369,6 @@ Partial Public Class Service1
                     .SaldoAct = dt.Rows(i)("SaldoAct"),
                     .Evento = dt.Rows(i)("Evento")
                  })
-                NonQuery("DELETE DsDashSaaCxP WHERE Id='" & Replace(dt.Rows(i)("Id").ToString, "'", "''") & "' ", CadenaConexSuc)
             Next
 
             Dim ArrRegs As JArray = Nothing
@@ -380,9 +395,14 @@ Partial Public Class Service1
                 Dim Response As HttpWebResponse = postReq.GetResponse()
                 objReader = New StreamReader(Response.GetResponseStream)
                 sLine = objReader.ReadToEnd()
+                objReader.Close()
+                Response.Close()
                 Dim respuesta As JObject = JObject.Parse(sLine)
 
                 If CStr(respuesta("success")) = "COD_000" Then
+                    For i As Integer = 0 To dt.Rows.Count - 1
+                        NonQuery("DELETE DsDashSaaCxP WHERE Id='" & Replace(dt.Rows(i)("Id").ToString, "'", "''") & "' ", CadenaConexSuc)
+                    Next
                     HacerQuery("INSERT INTO RalbeNia_Log (Descripcion,Fecha) VALUES ('" & Replace(LicSucursal, "'", "''") & " | UPLOAD TABLA SAACXP' ,'" & Format(Date.Now, "dd/MM/yyyy HH:mm:ss") & "')", CadenaConex)
                 Else
                     HacerQuery("INSERT INTO RalbeNia_Log (Descripcion,Fecha) VALUES ('" & Replace(respuesta("mensaje").ToString, "'", "''") & "' ,'" & Format(Date.Now, "dd/MM/yyyy HH:mm:ss") & "')", CadenaConex)

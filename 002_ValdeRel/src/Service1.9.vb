@@ -44,10 +44,6 @@ Partial Public Class Service1
                 .EsVenta = dtRegistro.Rows(i)("EsVenta"),
                 .Evento = dtRegistro.Rows(i)("Evento")
                     })
-                ' Each row is deleted as soon as it is copied into the batch, before anything is
-                ' posted. After this loop the batch exists only in memory. The Catch below logs
-                ' the error but puts no rows back.
-                NonQuery("DELETE DsDashSaServ WHERE Id='" & dtRegistro.Rows(i)("Id") & "' ", CadenaConexSuc)
             Next
             Dim jsondataAsignacion As JArray = Nothing
             Dim ReaderAsignacion As StreamReader = Nothing
@@ -86,10 +82,15 @@ Partial Public Class Service1
                 Dim responseAsignacion As HttpWebResponse = requestAsignacion.GetResponse
                 ReaderAsignacion = New StreamReader(responseAsignacion.GetResponseStream())
                 datastringAsignacion = ReaderAsignacion.ReadToEnd()
+                ReaderAsignacion.Close()
+                responseAsignacion.Close()
                 Dim responseDataAsign As JObject = JObject.Parse(datastringAsignacion)
                 ' Success is judged only by the "success" field equal to "COD_000". If the field
                 ' is missing, CStr gives an empty string and the Else branch runs.
                 If CStr(responseDataAsign("success")) = "COD_000" Then
+                    For i As Integer = 0 To dtRegistro.Rows.Count - 1
+                        NonQuery("DELETE DsDashSaServ WHERE Id='" & dtRegistro.Rows(i)("Id") & "' ", CadenaConexSuc)
+                    Next
                     ' Log rows go to CadenaConex, not to the branch connection CadenaConexSuc that
                     ' holds the queue. Single quotes are doubled so the text stays inside the SQL
                     ' literal. Fecha is written day-first, for example 05/03/2024 14:07:09.
@@ -109,7 +110,7 @@ Partial Public Class Service1
 
     ''' <summary>
     ''' Same flow as Upload_Saserv, but for DsDashSaTarj, posted to "SatarjWs". At most 1000 rows
-    ''' are sent per call, and each row is deleted before the post.
+    ''' are sent per call, and the rows are deleted once the service accepts them.
     ''' </summary>
     Private Sub Upload_Satarj(CadenaConexSuc As String)
         Dim dtRegistro As New Data.DataTable
@@ -128,7 +129,6 @@ Partial Public Class Service1
                 .Activo = dtRegistro.Rows(i)("Activo"),
                 .Evento = dtRegistro.Rows(i)("Evento")
                     })
-                NonQuery("DELETE DsDashSaTarj WHERE Id='" & dtRegistro.Rows(i)("Id") & "' ", CadenaConexSuc)
             Next
             Dim jsondataAsignacion As JArray = Nothing
             Dim ReaderAsignacion As StreamReader = Nothing
@@ -154,8 +154,13 @@ Partial Public Class Service1
                 Dim responseAsignacion As HttpWebResponse = requestAsignacion.GetResponse
                 ReaderAsignacion = New StreamReader(responseAsignacion.GetResponseStream())
                 datastringAsignacion = ReaderAsignacion.ReadToEnd()
+                ReaderAsignacion.Close()
+                responseAsignacion.Close()
                 Dim responseDataAsign As JObject = JObject.Parse(datastringAsignacion)
                 If CStr(responseDataAsign("success")) = "COD_000" Then
+                    For i As Integer = 0 To dtRegistro.Rows.Count - 1
+                        NonQuery("DELETE DsDashSaTarj WHERE Id='" & dtRegistro.Rows(i)("Id") & "' ", CadenaConexSuc)
+                    Next
                     HacerQuery("INSERT INTO RalbeNia_Log (Descripcion,Fecha) VALUES ('" & Replace(LicSucursal, "'", "''") & " | " & "UPLOAD TABLA SATARJ" & "' ,'" & Format(Date.Now, "dd/MM/yyyy HH:mm:ss") & "')", CadenaConex)
                 Else
                     HacerQuery("INSERT INTO RalbeNia_Log (Descripcion,Fecha) VALUES ('" & Replace(responseDataAsign("mensaje").ToString, "'", "''") & "' ,'" & Format(Date.Now, "dd/MM/yyyy HH:mm:ss") & "')", CadenaConex)
@@ -186,7 +191,6 @@ Partial Public Class Service1
                 .Activo = dtRegistro.Rows(i)("Activo"),
                 .Evento = dtRegistro.Rows(i)("Evento")
                     })
-                NonQuery("DELETE DsDashSaOper WHERE Id='" & dtRegistro.Rows(i)("Id") & "' ", CadenaConexSuc)
             Next
             Dim jsondataAsignacion As JArray = Nothing
             Dim ReaderAsignacion As StreamReader = Nothing
@@ -212,8 +216,13 @@ Partial Public Class Service1
                 Dim responseAsignacion As HttpWebResponse = requestAsignacion.GetResponse
                 ReaderAsignacion = New StreamReader(responseAsignacion.GetResponseStream())
                 datastringAsignacion = ReaderAsignacion.ReadToEnd()
+                ReaderAsignacion.Close()
+                responseAsignacion.Close()
                 Dim responseDataAsign As JObject = JObject.Parse(datastringAsignacion)
                 If CStr(responseDataAsign("success")) = "COD_000" Then
+                    For i As Integer = 0 To dtRegistro.Rows.Count - 1
+                        NonQuery("DELETE DsDashSaOper WHERE Id='" & dtRegistro.Rows(i)("Id") & "' ", CadenaConexSuc)
+                    Next
                     HacerQuery("INSERT INTO RalbeNia_Log (Descripcion,Fecha) VALUES ('" & Replace(LicSucursal, "'", "''") & " | " & "UPLOAD TABLA SAOPER" & "' ,'" & Format(Date.Now, "dd/MM/yyyy HH:mm:ss") & "')", CadenaConex)
                 Else
                     HacerQuery("INSERT INTO RalbeNia_Log (Descripcion,Fecha) VALUES ('" & Replace(responseDataAsign("mensaje").ToString, "'", "''") & "' ,'" & Format(Date.Now, "dd/MM/yyyy HH:mm:ss") & "')", CadenaConex)
@@ -241,7 +250,6 @@ Partial Public Class Service1
                 .Descrip = dtRegistro.Rows(i)("Descrip"),
                 .Evento = dtRegistro.Rows(i)("Evento")
                     })
-                NonQuery("DELETE DsDashSaEsta WHERE Id='" & dtRegistro.Rows(i)("Id") & "' ", CadenaConexSuc)
             Next
             Dim jsondataAsignacion As JArray = Nothing
             Dim ReaderAsignacion As StreamReader = Nothing
@@ -267,8 +275,13 @@ Partial Public Class Service1
                 Dim responseAsignacion As HttpWebResponse = requestAsignacion.GetResponse
                 ReaderAsignacion = New StreamReader(responseAsignacion.GetResponseStream())
                 datastringAsignacion = ReaderAsignacion.ReadToEnd()
+                ReaderAsignacion.Close()
+                responseAsignacion.Close()
                 Dim responseDataAsign As JObject = JObject.Parse(datastringAsignacion)
                 If CStr(responseDataAsign("success")) = "COD_000" Then
+                    For i As Integer = 0 To dtRegistro.Rows.Count - 1
+                        NonQuery("DELETE DsDashSaEsta WHERE Id='" & dtRegistro.Rows(i)("Id") & "' ", CadenaConexSuc)
+                    Next
                     HacerQuery("INSERT INTO RalbeNia_Log (Descripcion,Fecha) VALUES ('" & Replace(LicSucursal, "'", "''") & " | " & "UPLOAD TABLA SAESTA" & "' ,'" & Format(Date.Now, "dd/MM/yyyy HH:mm:ss") & "')", CadenaConex)
                 Else
                     HacerQuery("INSERT INTO RalbeNia_Log (Descripcion,Fecha) VALUES ('" & Replace(responseDataAsign("mensaje").ToString, "'", "''") & "' ,'" & Format(Date.Now, "dd/MM/yyyy HH:mm:ss") & "')", CadenaConex)

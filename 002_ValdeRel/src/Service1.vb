@@ -15,6 +15,9 @@ Partial Public Class Service1
     Private WithEvents tim_Reg_Syncher_7 As New Timers.Timer(50)
     Private WithEvents tim_Reg_Syncher_8 As New Timers.Timer(50)
     Dim activo As String = ""
+    ' The passes of all timers share the modules' globals (CadenaConexSucursales, DiasDisponibles,
+    ' NombreSucursal, LicSucursal), so only one pass runs at a time.
+    Private Shared ReadOnly Candado As New Object
 
     Private components As System.ComponentModel.IContainer
 
@@ -72,6 +75,7 @@ Partial Public Class Service1
             ' one timer therefore never overlap, and the next pass starts 20000 ms after this one
             ' finishes, not after it started.
             tim_Reg_Syncher.Enabled = False
+            Threading.Monitor.Enter(Candado)
             Dim HoraInicio As Date = FormatDateTime(CDate("00:00"), DateFormat.ShortTime)
             Dim HoraFin As Date = FormatDateTime(CDate("23:59"), DateFormat.ShortTime)
 
@@ -136,9 +140,12 @@ Partial Public Class Service1
             End If
             tim_Reg_Syncher.Enabled = True
         Catch ex As Exception
-            ' Any exception ends the pass for all remaining branches, but turning the timer back
-            ' on here keeps the 20-second cycle going.
+            ' Any exception ends the pass for all remaining branches and is logged; turning the
+            ' timer back on here keeps the 20-second cycle going.
             tim_Reg_Syncher.Enabled = True
+            BaseDatos.HacerQuery("INSERT INTO RalbeNia_Log (Descripcion,Fecha) VALUES ('" & Replace(ex.Message.ToString, "'", "''") & "','" & Format(Date.Now, "dd/MM/yyyy HH:mm:ss") & "')", CadenaConex)
+        Finally
+            Threading.Monitor.Exit(Candado)
         End Try
     End Sub
     ''' <summary>
@@ -149,6 +156,7 @@ Partial Public Class Service1
         Try
 
             tim_Reg_Syncher_1.Enabled = False
+            Threading.Monitor.Enter(Candado)
             Dim HoraInicio As Date = FormatDateTime(CDate("00:00"), DateFormat.ShortTime)
             Dim HoraFin As Date = FormatDateTime(CDate("23:59"), DateFormat.ShortTime)
 
@@ -193,6 +201,9 @@ Partial Public Class Service1
             tim_Reg_Syncher_1.Enabled = True
         Catch ex As Exception
             tim_Reg_Syncher_1.Enabled = True
+            BaseDatos.HacerQuery("INSERT INTO RalbeNia_Log (Descripcion,Fecha) VALUES ('" & Replace(ex.Message.ToString, "'", "''") & "','" & Format(Date.Now, "dd/MM/yyyy HH:mm:ss") & "')", CadenaConex)
+        Finally
+            Threading.Monitor.Exit(Candado)
         End Try
     End Sub
     ''' <summary>
@@ -202,6 +213,7 @@ Partial Public Class Service1
         Try
 
             tim_Reg_Syncher_2.Enabled = False
+            Threading.Monitor.Enter(Candado)
             Dim HoraInicio As Date = FormatDateTime(CDate("00:00"), DateFormat.ShortTime)
             Dim HoraFin As Date = FormatDateTime(CDate("23:59"), DateFormat.ShortTime)
 
@@ -245,6 +257,9 @@ Partial Public Class Service1
             tim_Reg_Syncher_2.Enabled = True
         Catch ex As Exception
             tim_Reg_Syncher_2.Enabled = True
+            BaseDatos.HacerQuery("INSERT INTO RalbeNia_Log (Descripcion,Fecha) VALUES ('" & Replace(ex.Message.ToString, "'", "''") & "','" & Format(Date.Now, "dd/MM/yyyy HH:mm:ss") & "')", CadenaConex)
+        Finally
+            Threading.Monitor.Exit(Candado)
         End Try
     End Sub
 

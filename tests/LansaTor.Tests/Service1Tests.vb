@@ -50,6 +50,13 @@ Public Class Service1Tests
         Assert.Equal(30, licencia("day"))
         Assert.Equal(1, BaseDatos.HacerQuery("SELECT * FROM DsDashSaConf", sucursal).Rows.Count)
         Assert.Empty(Recibidos("SaconfWs", serial))
+
+        ' A branch that can't be reached ends the pass, and its error is logged.
+        Insertar(cadena, "RalbeNia_Suc", "Sucursal", "CAIDA", "Servidor", "127.0.0.1,1", "Activo", 1)
+        Llamar(servicio, "tim_Reg_Syncher_Elapsed", Nothing, Nothing)
+        Llamar(servicio, "OnStop")
+        Dim esperado As String = Assert.ThrowsAny(Of Exception)(Function() BaseDatos.HacerQuery("SELECT 1", "Data Source=127.0.0.1,1;User ID=sa;Password=clave")).Message
+        Assert.Equal(esperado, Log(cadena).Last())
     End Sub
 
     <Fact>
@@ -63,11 +70,15 @@ Public Class Service1Tests
         Next
         PrepararServicio(cadena, serial, UrlWebLocal)
         Dim servicio As New Service1
+        Dim servidor As Net.ServicePoint = Net.ServicePointManager.FindServicePoint(New Uri(UrlWebLocal))
+        Dim conexiones As Integer = servidor.CurrentConnections
 
         For i As Integer = 0 To Colas.GetLength(0) - 1
             Llamar(servicio, "Upload_" & Colas(i, 0), sucursal)
         Next
 
+        ' Each upload gives its connection back, so the 21 posts need at most one more.
+        Assert.InRange(servidor.CurrentConnections, 0, conexiones + 1)
         For i As Integer = 0 To Colas.GetLength(0) - 1
             Assert.True(2 = Recibidos(Colas(i, 0) & "Ws", serial).Count, Colas(i, 0))
             Assert.True(0 = BaseDatos.HacerQuery("SELECT * FROM " & Colas(i, 1), sucursal).Rows.Count, Colas(i, 1))
@@ -98,6 +109,8 @@ Public Class Service1Tests
         PrepararServicio(cadena, "SRV-ERR", "http://127.0.0.1:1/")
         Llamar(New Service1, "Upload_Saesta", sucursal)
         Assert.Equal("Error: ConnectFailure (Connection refused)", Log(cadena).Last())
+        ' Neither batch was taken, so both rows stay queued for the next pass.
+        Assert.Equal(2, BaseDatos.HacerQuery("SELECT * FROM DsDashSaEsta", sucursal).Rows.Count)
     End Sub
 
 End Class
