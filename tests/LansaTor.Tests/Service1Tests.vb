@@ -51,11 +51,12 @@ Public Class Service1Tests
         Assert.Equal(1, BaseDatos.HacerQuery("SELECT * FROM DsDashSaConf", sucursal).Rows.Count)
         Assert.Empty(Recibidos("SaconfWs", serial))
 
-        ' A branch that can't be reached ends the pass, and its error is logged.
-        Insertar(cadena, "RalbeNia_Suc", "Sucursal", "CAIDA", "Servidor", "127.0.0.1,1", "Activo", 1)
+        ' A branch whose database can't be read ends the pass, and its error is logged.
+        Dim sinPreparar As String = NuevoCatalogo("tSucursal")
+        Insertar(cadena, "RalbeNia_Suc", "Sucursal", "SIN PREPARAR", "Servidor", "127.0.0.1,14330", "BaseDatos", New SqlClient.SqlConnectionStringBuilder(sinPreparar).InitialCatalog, "Usuario", "sa", "Clave", "clave", "Activo", 1)
         Llamar(servicio, "tim_Reg_Syncher_Elapsed", Nothing, Nothing)
         Llamar(servicio, "OnStop")
-        Dim esperado As String = Assert.ThrowsAny(Of Exception)(Function() BaseDatos.HacerQuery("SELECT 1", "Data Source=127.0.0.1,1;User ID=sa;Password=clave")).Message
+        Dim esperado As String = Assert.ThrowsAny(Of Exception)(Function() BaseDatos.HacerQuery("SELECT NroSerialDs FROM SACONF", sinPreparar)).Message
         Assert.Equal(esperado, Log(cadena).Last())
     End Sub
 
