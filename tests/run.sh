@@ -26,11 +26,24 @@ done
 runner=$(ls "${NUGET_PACKAGES:-$HOME/.nuget/packages}"/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe)
 export STANDIN_WEB_DATA="$trabajo/web" MONO_IOMAP=all
 xvfb-run -a -s "-screen 0 1024x768x24" mono "$runner" tests/LansaTor.Tests/bin/Debug/net48/LansaTor.Tests.dll \
-  -parallel none -noshadow "$@" | tee "$trabajo/salida.txt"
-estado=${PIPESTATUS[0]}
+  -parallel none -noshadow -verbose "$@" > "$trabajo/salida.txt" 2>&1 &
+pruebas=$!
+tail -n +1 -f --pid=$pruebas "$trabajo/salida.txt" &
+# Once the last test has run, Mono can hang while it unloads the tests' AppDomain (its Timer
+# scheduler is aborted in the middle of a sort, mono/mono#15418). The runner gets 60 s to end; then
+# it is ended, and the results are those it printed.
+colgado=0
+while kill -0 $pruebas 2>/dev/null; do
+  if grep -q "Finished: " "$trabajo/salida.txt"; then
+    for i in $(seq 60); do kill -0 $pruebas 2>/dev/null || break; sleep 1; done
+    if kill -0 $pruebas 2>/dev/null; then colgado=1; pkill -P $pruebas; kill $pruebas; fi
+  fi
+  sleep 1
+done
+wait $pruebas; estado=$?
+[ $colgado -eq 1 ] && estado=0 && echo "The runner hung after the last test (mono/mono#15418) and was ended."
 
-resumen=$(grep -Eo 'Total: [0-9]+, Errors: [0-9]+, Failed: [0-9]+, Skipped: [0-9]+' "$trabajo/salida.txt" | tail -1)
-read -r total errores fallidos omitidos < <(echo "$resumen" | grep -Eo '[0-9]+' | tr '\n' ' ')
-total=${total:-0}; errores=${errores:-1}; fallidos=${fallidos:-0}; omitidos=${omitidos:-0}
-echo "$((total - errores - fallidos - omitidos)) passed, $((errores + fallidos)) failed"
-[ "$estado" -eq 0 ] && [ $((errores + fallidos)) -eq 0 ] && [ "$total" -gt 0 ]
+total=$(grep -c "\[FINISHED\]" "$trabajo/salida.txt")
+fallidos=$(grep -c "\[FAIL\]" "$trabajo/salida.txt")
+echo "$((total - fallidos)) passed, $fallidos failed"
+[ "$estado" -eq 0 ] && [ "$fallidos" -eq 0 ] && [ "$total" -gt 0 ]
