@@ -1,4 +1,4 @@
-Imports System.Data.SqlClient, System.Runtime.InteropServices, System.IO
+Imports System.Data.SqlClient, System.IO
 Imports System.Net
 Imports Newtonsoft.Json
 Imports Newtonsoft.Json.Linq

@@ -1,10 +1,4 @@
-Imports System.Data.SqlClient
-Imports System.IO
 Imports System.Net
-Imports System.Text
-Imports System.Data.OleDb
-Imports Newtonsoft
-Imports Newtonsoft.Json
 
 Public Class frmConfigurarConexion
     Public valor As Integer = 0

@@ -1,15 +1,10 @@
-Imports System.Data
-Imports System.Data.SqlClient
 Imports System.IO
 Imports System.Net
-Imports System.Net.Dns
 Imports Newtonsoft.Json
 Imports Newtonsoft.Json.Linq
-Imports System.Security.Cryptography
 Imports System.Text
 
 Partial Public Class frmPrincipal
-    Inherits System.Windows.Forms.Form
 
     ''' <summary>
     ''' Reads the branch's invoice headers (SAFACT) for the picked date range and posts them in one

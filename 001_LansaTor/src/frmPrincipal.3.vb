@@ -1,4 +1,3 @@
-Imports System.Data.SqlClient
 Imports System.Text
 Imports System.IO
 Imports System.Net
@@ -6,7 +5,6 @@ Imports Newtonsoft.Json
 Imports Newtonsoft.Json.Linq
 
 Partial Public Class frmPrincipal
-    Inherits System.Windows.Forms.Form
 
     ''' <summary>
     ''' UPLOAD MANUAL SACOMP

@@ -1,13 +1,10 @@
 Imports System.IO
 Imports System.Net
-Imports System.ServiceProcess
-Imports System.Security.Cryptography
 Imports Newtonsoft.Json
 Imports Newtonsoft.Json.Linq
 Imports System.Text
 
 Partial Public Class frmPrincipal
-    Inherits System.Windows.Forms.Form
 
    ''' <summary>
    ''' Posts the branch's company settings from SACONF to the SaconfWs endpoint. The branch database

@@ -1,13 +1,10 @@
-Imports System.Data.SqlClient
 Imports System.IO
 Imports System.Text
 Imports System.Net
 Imports Newtonsoft.Json
 Imports Newtonsoft.Json.Linq
-Imports System.Threading
 
 Partial Public Class frmPrincipal
-    Inherits System.Windows.Forms.Form
 
     'UPLOAD SAOPER
 

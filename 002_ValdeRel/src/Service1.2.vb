@@ -1,6 +1,5 @@
 Imports System.Timers
 Partial Public Class Service1
-    Inherits System.ServiceProcess.ServiceBase
 
 
     ''' <summary>

@@ -1,15 +1,9 @@
-Imports System.Data.SqlClient
-Imports System.ServiceProcess
-Imports System.Threading
 Imports System.Net
-Imports System.Net.Mail
 Imports System.IO
 Imports System.Text
-Imports System.Security.Cryptography
 Imports Newtonsoft.Json
 Imports Newtonsoft.Json.Linq
 Partial Public Class Service1
-    Inherits ServiceBase
 
     Private Sub tim_Reg_Syncher_8_Elapsed(sender As Object, e As Timers.ElapsedEventArgs) Handles tim_Reg_Syncher_8.Elapsed
         Try

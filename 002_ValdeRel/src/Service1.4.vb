@@ -2,14 +2,10 @@ Imports System.IO
 Imports System.Net
 Imports System.Text
 Imports Newtonsoft.Json
-Imports Newtonsoft.Json.Serialization
 Imports Newtonsoft.Json.Linq
-Imports System.Data.OleDb
-Imports System.Threading
 Imports System.Collections.Generic
 
 Partial Public Class Service1
-    Inherits System.ServiceProcess.ServiceBase
 
     ''' <summary>
     ''' Sends up to 1000 queued customer changes as one JSON array to varUrl &amp; "SaclieWs". Queue

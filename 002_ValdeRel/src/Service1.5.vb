@@ -1,15 +1,10 @@
 Imports Newtonsoft.Json.Linq
-Imports System.Data.SqlClient
 Imports System.IO
 Imports System.Net
 Imports Newtonsoft.Json
 Imports System.Text
-Imports System.Security.Cryptography
-Imports System.Threading
-Imports System.Math
 
 Partial Public Class Service1
-    Inherits System.ServiceProcess.ServiceBase
 
 #Region "UPLOADS (SUBIR DATA)"
 

@@ -1,10 +1,6 @@
-Imports System.ServiceProcess
-Imports System.Timers
-Imports Newtonsoft
 Imports Newtonsoft.Json.Linq
 
 Partial Public Class Service1
-    Inherits System.ServiceProcess.ServiceBase
 
 #Region "Sincronizaciones"
 

@@ -1,13 +1,10 @@
-Imports System.Security.Cryptography
 Imports System.IO
 Imports System.Text
 Imports System.Net
 Imports Newtonsoft.Json
 Imports Newtonsoft.Json.Linq
-Imports System.Threading
 
 Partial Public Class Service1
-    Inherits System.ServiceProcess.ServiceBase
 
     ''' <summary>
     ''' Sends one batch of up to 1000 DsDashSaItemCom rows to the dashboard service. Rows are

@@ -1,12 +1,10 @@
 Imports System.Net
-Imports System.ServiceProcess
 Imports Newtonsoft.Json
 Imports Newtonsoft.Json.Linq
 Imports System.Text
 Imports System.IO
 
 Partial Public Class Service1
-    Inherits System.ServiceProcess.ServiceBase
 
     ''' <summary>
     ''' Drains up to 1000 queued card-payment rows from DsDashTaSpIpaVtaV2, oldest Id first, and

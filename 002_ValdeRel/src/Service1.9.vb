@@ -1,15 +1,11 @@
-Imports System.ServiceProcess
 Imports System.IO
-Imports Newtonsoft
 Imports Newtonsoft.Json
 Imports System.Net
 
 Imports Newtonsoft.Json.Linq
 Imports System.Text
-Imports System.Runtime.CompilerServices
 
 Partial Public Class Service1
-    Inherits System.ServiceProcess.ServiceBase
 
     'Requerido por el Diseñador de componentes
 
