@@ -10,7 +10,6 @@ Public Class frmConfigurarConexion
 
     Private Sub CargarGrid()
         Dim tabla As New DataTable
-        tabla = New DataTable
         Dim sConsul As String = "SELECT * FROM RalbeNia_Suc "
         tabla = BaseDatos.HacerQuery(sConsul, CadenaConex).Copy
 
@@ -203,10 +202,7 @@ Public Class frmConfigurarConexion
             Cursor.Current = Cursors.WaitCursor
             Dim proceso = BaseDatos.NonQuery("UPDATE RalbeNia_Suc SET Sucursal='" & TextoSql(txtEmpresa.Text) & "',Servidor='" & TextoSql(txtServer.Text) & "',BaseDatos='" & TextoSql(txtBd.Text) & "', Usuario='" & TextoSql(txtUser.Text) & "', Clave='" & TextoSql(txtPassword.Text) & "' WHERE Id='" & TextoSql(txtId.Text) & "' ", CadenaConex)
 
-            Dim activo = "0"
-            Dim msg As String = Nothing
             If chkActivo.Checked = True Then
-                activo = "1"
                 ' Activo is written in its own statement, so it is updated even if the field
                 ' update above failed.
                 BaseDatos.NonQuery("UPDATE RalbeNia_Suc SET Activo=1 WHERE Id='" & TextoSql(txtId.Text) & "' ", CadenaConex)

@@ -25,7 +25,6 @@ Partial Public Class frmPrincipal
         ' Row mapping and serialization sit outside the Try here. A value that fails to convert
         ' escapes this method, so neither a log row nor dataRefresh follows.
         If dtParametro.Rows.Count > 0 Then
-            Dim ssql As String = ""
             Dim parame As New List(Of SafactDetails)
 
             For i As Integer = 0 To dtParametro.Rows.Count - 1
@@ -72,7 +71,6 @@ Partial Public Class frmPrincipal
             }
                 parame.Add(analysisDetail)
             Next
-            Dim parsed As JArray
             Dim reader As StreamReader = Nothing
             Dim strHTML As String = ""
             ' The whole range goes as one JSON array in a single POST, so body size grows with the
@@ -156,7 +154,6 @@ Partial Public Class frmPrincipal
             ' Here the Try also covers row mapping and serialization. A value that fails to
             ' convert is logged, and dataRefresh still runs.
             Try
-                Dim ssql As String = ""
                 Dim parame As New List(Of SaitemfacDetails)
 
                 For i As Integer = 0 To dtParametro.Rows.Count - 1
@@ -221,7 +218,6 @@ Partial Public Class frmPrincipal
                     }
                     parame.Add(analysisDetail)
                 Next
-                Dim parsed As JArray
                 Dim reader As StreamReader = Nothing
                 Dim strHTML As String = ""
                 Dim json As String = JsonConvert.SerializeObject(parame)

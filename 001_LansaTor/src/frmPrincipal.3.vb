@@ -22,7 +22,6 @@ Partial Public Class frmPrincipal
         ' that Format(FechaE,'yyyy-MM-dd') produces.
         TablaFactura = HacerQuery("SELECT TipoCom,NumeroD,CodProv,NroUnico,IsNull(NroCtrol,'') as NroCtrol,IsNull(CodEsta,'') as CodEsta,IsNull(CodUsua,'') as CodUsua,Signo,Factor,CodUbic,IsNull(Descrip,'') as Descrip,IsNull(Direc1,'') as Direc1,IsNull(Direc2,'') as Direc2,IsNull(Telef,'') as Telef,IsNull(ID3,'') as ID3,Monto,MtoTax,Fletes,TGravable,TExento,DesctoP,RetenIVA,Format(FechaE,'yyyy-MM-dd') as FechaE,MtoTotal,Contado,Credito,Descto1,Descto2,TotalPrd,TotalSrv FROM SACOMP WHERE TipoCom IN ('H','I','J','K','L','M','S') AND Format(FechaE,'yyyy-MM-dd') Between '" + FechaI + "' AND '" + FechaF + "' order by NroUnico ASC", CadenaConexSuc)
         If TablaFactura.Rows.Count > 0 Then
-            Dim Mensaje As String = ""
             ' Cantidad is the last index, not the count, so 3 rows give the loop 0 To 2.
             Dim Cantidad As Integer = TablaFactura.Rows.Count - 1
             Dim Lista2 As New List(Of SacompDetails)
@@ -36,7 +35,6 @@ Partial Public Class frmPrincipal
                                            .Texento = TablaFactura.Rows(f)("TExento"), .Desctop = TablaFactura.Rows(f)("DesctoP"), .Reteniva = TablaFactura.Rows(f)("RetenIVA"), .Fechae = TablaFactura.Rows(f)("FechaE"), .Mtototal = TablaFactura.Rows(f)("MtoTotal"),
                                            .Contado = TablaFactura.Rows(f)("Contado"), .Credito = TablaFactura.Rows(f)("Credito"), .Descto1 = TablaFactura.Rows(f)("Descto1"), .Descto2 = TablaFactura.Rows(f)("Descto2"), .Totalprd = TablaFactura.Rows(f)("TotalPrd"), .Totalsrv = TablaFactura.Rows(f)("TotalSrv")})
             Next
-            Dim ParsedData2 As JArray = Nothing
             Dim readText2 As StreamReader = Nothing
             Dim jsonText2 As String = ""
             ' All rows of the range go out as one JSON array in a single POST. The empty case
@@ -106,7 +104,6 @@ Partial Public Class frmPrincipal
             ' Row mapping is inside the Try here, so a failure while building the list is logged.
             ' In Upload_Sacomp only the HTTP exchange is inside the Try.
             Try
-                Dim Mensaje As String = ""
                 Dim Cantidad As Integer = TablaItemFactura.Rows.Count - 1
                 Dim Lista2 As New List(Of SaitemcomDetails)
                 'CON DESCUENTO
@@ -122,7 +119,6 @@ Partial Public Class frmPrincipal
                                                .MtoTax = TablaItemFactura.Rows(f)("MtoTax"), .TotalItem = TablaItemFactura.Rows(f)("TotalItem"), .Precio1 = TablaItemFactura.Rows(f)("Precio1"), .Precio2 = TablaItemFactura.Rows(f)("Precio2"), .Precio3 = TablaItemFactura.Rows(f)("Precio3"), .Precio = TablaItemFactura.Rows(f)("Precio"), .Descto = TablaItemFactura.Rows(f)("Descto"), .NroUnicoL = TablaItemFactura.Rows(f)("NroUnicoL"), .NroLote = IIf(IsDBNull(TablaItemFactura.Rows(f)("NroLote")), "", TablaItemFactura.Rows(f)("NroLote")),
                                                .FechaE = IIf(IsDBNull(TablaItemFactura.Rows(f)("FechaE")), "", TablaItemFactura.Rows(f)("FechaE")), .FechaL = IIf(IsDBNull(TablaItemFactura.Rows(f)("FechaL")), "", TablaItemFactura.Rows(f)("FechaL")), .FechaV = IIf(IsDBNull(TablaItemFactura.Rows(f)("FechaV")), "", TablaItemFactura.Rows(f)("FechaV")), .EsServ = TablaItemFactura.Rows(f)("EsServ"), .EsUnid = TablaItemFactura.Rows(f)("EsUnid"), .EsFreeP = TablaItemFactura.Rows(f)("EsFreeP"), .EsPesa = TablaItemFactura.Rows(f)("EsPesa"), .EsExento = TablaItemFactura.Rows(f)("EsExento"), .UsaServ = TablaItemFactura.Rows(f)("UsaServ"), .DEsLote = TablaItemFactura.Rows(f)("DEsLote"), .DEsSeri = TablaItemFactura.Rows(f)("DEsSeri"), .CodSucu = IIf(IsDBNull(TablaItemFactura.Rows(f)("CodSucu")), "", TablaItemFactura.Rows(f)("CodSucu"))})
                 Next
-                Dim ParsedData2 As JArray = Nothing
                 Dim readText2 As StreamReader = Nothing
                 Dim jsonText2 As String = ""
                 Dim json2 As String = JsonConvert.SerializeObject(Lista2)

@@ -50,7 +50,6 @@ Partial Public Class frmPrincipal
          If Not IsNothing(DtBuscar.Rows(0).Item("NroSerial")) And Not IsDBNull(DtBuscar.Rows(0).Item("NroSerial")) And
                 DtBuscar.Rows(0).Item("NroSerial") <> "" Then
 
-            Dim _JArray As JArray = Nothing
             Dim reader As StreamReader = Nothing
             Dim salida As String = ""
 
@@ -177,7 +176,6 @@ Partial Public Class frmPrincipal
                                                        })
          Next
 
-         Dim _JArray As JArray = Nothing
          Dim reader As StreamReader = Nothing
 
          Dim salida As String = ""
@@ -307,7 +305,6 @@ Partial Public Class frmPrincipal
                                                        })
          Next
 
-         Dim _JArray As JArray = Nothing
          Dim reader As StreamReader = Nothing
 
          Dim salida As String = ""
@@ -425,7 +422,6 @@ Partial Public Class frmPrincipal
                                                        })
          Next
 
-         Dim _JArray As JArray = Nothing
          Dim reader As StreamReader = Nothing
 
          Dim salida As String = ""
@@ -529,7 +525,6 @@ Partial Public Class frmPrincipal
                                                        })
          Next
 
-         Dim _JArray As JArray = Nothing
          Dim reader As StreamReader = Nothing
 
          Dim salida As String = ""

@@ -33,7 +33,6 @@ Partial Public Class frmPrincipal
             })
             Next
 
-            Dim json As JArray = Nothing
             Dim response As StreamReader = Nothing
             Dim respJSON As String = ""
             Dim data As String = JsonConvert.SerializeObject(Lista)
@@ -116,7 +115,6 @@ Partial Public Class frmPrincipal
                     })
             Next
 
-            Dim json As JArray = Nothing
             Dim response As StreamReader = Nothing
             Dim respJSON As String = ""
             Dim data As String = JsonConvert.SerializeObject(Lista)

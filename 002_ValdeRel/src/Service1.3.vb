@@ -152,7 +152,6 @@ Partial Public Class Service1
             Next
             If (Not IsNothing(dtSaconf.Rows(0)("NroSerial")) And Not IsDBNull(dtSaconf.Rows(0)("NroSerial"))) And (dtSaconf.Rows(0)("NroSerial") <> "") Then
                 'SERIALIZAR
-                Dim objJSONArray As JArray = Nothing
                 Dim sr As StreamReader = Nothing
                 Dim result As String = ""
                 Dim datoss = JsonConvert.SerializeObject(listDetails)
@@ -222,7 +221,6 @@ Partial Public Class Service1
            })
             Next
             'SERIALIZAR
-            Dim objJSONArray As JArray = Nothing
             Dim sr As StreamReader = Nothing
             Dim result As String = ""
             Dim datoss = JsonConvert.SerializeObject(listDetails)

@@ -36,11 +36,8 @@ Partial Public Class Service1
 
 
                 Next
-                Dim itemArray As JArray = Nothing
                 Dim myReader As StreamReader = Nothing
-                Dim respondeServiceText As String = ""
                 Dim NewTabla As String = JsonConvert.SerializeObject(lstgenerico)
-                Dim WSDaturar As String
                 Dim WSDaturasUrl As String
                 ' This setting is process-wide, so it also applies to requests made later in the
                 ' process, including those in Upload_Sainsta and Upload_Saexis, which do not set
@@ -138,9 +135,7 @@ Partial Public Class Service1
                  .Activo = dtSadepo.Rows(row).Item("Activo"), .Evento = dtSadepo.Rows(row).Item("Evento")})
 
             Next
-            Dim itemArray As JArray = Nothing
             Dim myReader As StreamReader = Nothing
-            Dim respondeServiceText As String = ""
             Dim NewTabla As String = JsonConvert.SerializeObject(lstgenerico)
             Dim WSDaturas As String
             Dim WSDaturasUrl As String
@@ -208,9 +203,7 @@ Partial Public Class Service1
                   .Nivel = dtSainsta.Rows(row).Item("Nivel"), .InsPadre = dtSainsta.Rows(row).Item("InsPadre"), .TipoIns = dtSainsta.Rows(row).Item("TipoIns"), .Evento = dtSainsta.Rows(row).Item("Evento")})
 
             Next
-            Dim itemArray As JArray = Nothing
             Dim myReader As StreamReader = Nothing
-            Dim respondeServiceText As String = ""
             Dim NewTabla As String = JsonConvert.SerializeObject(lstgenerico)
             Dim WSDaturas As String
             Dim WSDaturasUrl As String
@@ -277,9 +270,7 @@ Partial Public Class Service1
                 .UnidCom = dtSaexis.Rows(row).Item("UnidCom"), .Evento = dtSaexis.Rows(row).Item("Evento")})
 
             Next
-            Dim itemArray As JArray = Nothing
             Dim myReader As StreamReader = Nothing
-            Dim respondeServiceText As String = ""
             Dim NewTabla As String = JsonConvert.SerializeObject(lstgenerico)
             Dim WSDaturas As String
             Dim WSDaturasUrl As String

@@ -23,10 +23,8 @@ Partial Public Class Service1
                 Lista.Add(New SaprodDetails() With {.Serial = LicSucursal, .CodProd = DTable.Rows(valor)("CodProd"), .Descrip = IIf(IsDBNull(DTable.Rows(valor)("Descrip")), "", DTable.Rows(valor)("Descrip")), .CodInst = DTable.Rows(valor)("CodInst"), .Activo = DTable.Rows(valor)("Activo"), .Descrip2 = IIf(IsDBNull(DTable.Rows(valor)("Descrip2")), "", DTable.Rows(valor)("Descrip2")), .Descrip3 = IIf(IsDBNull(DTable.Rows(valor)("Descrip3")), "", DTable.Rows(valor)("Descrip3")), .Refere = IIf(IsDBNull(DTable.Rows(valor)("Refere")), "", DTable.Rows(valor)("Refere")), .Marca = IIf(IsDBNull(DTable.Rows(valor)("Marca")), "", DTable.Rows(valor)("Marca")), .Unidad = IIf(IsDBNull(DTable.Rows(valor)("Unidad")), "", DTable.Rows(valor)("Unidad")), .UndEmpaq = IIf(IsDBNull(DTable.Rows(valor)("UndEmpaq")), "", DTable.Rows(valor)("UndEmpaq")), .CantEmpaq = CDbl(DTable.Rows(valor)("CantEmpaq")), .Precio1 = CDbl(DTable.Rows(valor)("Precio1")), .Precio2 = CDbl(DTable.Rows(valor)("Precio2")), .PrecioU2 = CDbl(DTable.Rows(valor)("PrecioU2")), .Precio3 = CDbl(DTable.Rows(valor)("Precio3")), .PrecioU3 = CDbl(DTable.Rows(valor)("PrecioU3")), .PrecioU = CDbl(DTable.Rows(valor)("PrecioU")), .CostAct = CDbl(DTable.Rows(valor)("CostAct")), .CostPro = CDbl(DTable.Rows(valor)("CostPro")), .CostAnt = CDbl(DTable.Rows(valor)("CostAnt")), .Existen = CDbl(DTable.Rows(valor)("Existen")), .ExUnidad = CDbl(DTable.Rows(valor)("ExUnidad")), .Compro = CDbl(IIf(IsDBNull(DTable.Rows(valor)("Compro")), 0, DTable.Rows(valor)("Compro"))), .Pedido = CDbl(DTable.Rows(valor)("Pedido")), .Minimo = CDbl(DTable.Rows(valor)("Minimo")), .Maximo = CDbl(DTable.Rows(valor)("Maximo")), .Tara = CDbl(DTable.Rows(valor)("Tara")), .DEsComp = CBool(DTable.Rows(valor)("DEsComp")), .DEsComi = CBool(DTable.Rows(valor)("DEsComi")), .DEsSeri = CBool(DTable.Rows(valor)("DEsSeri")), .DEsLote = CBool(DTable.Rows(valor)("DEsLote")), .DEsVence = CBool(DTable.Rows(valor)("DEsVence")), .EsImport = CBool(DTable.Rows(valor)("EsImport")), .EsExento = CBool(DTable.Rows(valor)("EsExento")), .EsEnser = CBool(DTable.Rows(valor)("EsEnser")), .EsOferta = CBool(DTable.Rows(valor)("EsOferta")), .EsPesa = CBool(DTable.Rows(valor)("EsPesa")), .EsEmpaque = CBool(DTable.Rows(valor)("EsEmpaque")), .ExDecimal = CBool(DTable.Rows(valor)("ExDecimal")), .DiasEntr = CBool(DTable.Rows(valor)("DiasEntr")), .Peso = CDbl(DTable.Rows(valor)("Peso")), .Volumen = CDbl(DTable.Rows(valor)("Volumen")), .UndVol = IIf(IsDBNull(DTable.Rows(valor)("UndVol")), "", DTable.Rows(valor)("UndVol")), .EsReten = CBool(DTable.Rows(valor)("EsReten")), .DiasTole = CInt(DTable.Rows(valor)("DiasTole")), .Evento = DTable.Rows(valor)("Evento")})
             Next
 
-            Dim oJArray As JArray = Nothing
             Dim postreader As Stream
             Dim reader As StreamReader = Nothing
-            Dim line As String = ""
             Dim data As String
 
             data = JsonConvert.SerializeObject(Lista)
@@ -112,14 +110,12 @@ Partial Public Class Service1
         Dim DTable As New DataTable
         DTable = BaseDatos.HacerQuery(miconsulta, CadenaConexSuc)
         If DTable.Rows.Count > 0 Then
-            Dim myVendedor As String = ""
             Dim lista As List(Of SafactDetails) = New List(Of SafactDetails)
             For k As Integer = 0 To DTable.Rows.Count - 1
 
                 lista.Add(New SafactDetails() With {.Serial = LicSucursal, .Tipofac = DTable.Rows(k)("TipoFac"), .Numerod = DTable.Rows(k)("NumeroD"), .OTipo = DTable.Rows(k)("OTipo"), .ONumero = DTable.Rows(k)("ONumero"), .Nrounico = DTable.Rows(k)("NroUnico"), .Numerof = DTable.Rows(k)("NumeroF"), .Numeror = DTable.Rows(k)("NumeroR"), .Factor = DTable.Rows(k)("Factor"), .Codclie = DTable.Rows(k)("CodClie"), .Descrip = DTable.Rows(k)("Descrip"), .Direc1 = DTable.Rows(k)("Direc1"), .Direc2 = DTable.Rows(k)("Direc2"), .Telef = DTable.Rows(k)("Telef"), .Monto = DTable.Rows(k)("Monto"), .Mtotax = DTable.Rows(k)("MtoTax"), .Fletes = DTable.Rows(k)("Fletes"), .Tgravable = DTable.Rows(k)("TGravable"), .Texento = DTable.Rows(k)("TExento"), .Costoprd = DTable.Rows(k)("CostoPrd"), .Costosrv = DTable.Rows(k)("CostoSrv"), .Reteniva = DTable.Rows(k)("RetenIVA"), .Fechae = DTable.Rows(k)("FechaE"), .Mtototal = DTable.Rows(k)("MtoTotal"), .Contado = DTable.Rows(k)("Contado"), .Credito = DTable.Rows(k)("Credito"), .Descto1 = DTable.Rows(k)("Descto1"), .Descto2 = DTable.Rows(k)("Descto2"), .CodEsta = DTable.Rows(k)("CodEsta"), .CodUsua = DTable.Rows(k)("CodUsua"), .CodVend = DTable.Rows(k)("CodVend"), .Signo = DTable.Rows(k)("Signo"), .CodUbic = DTable.Rows(k)("CodUbic"), .Evento = DTable.Rows(k)("Evento"), .TotalPrd = DTable.Rows(k)("TotalPrd"), .TotalSrv = DTable.Rows(k)("TotalSrv"), .CancelE = DTable.Rows(k)("CancelE"), .CancelT = DTable.Rows(k)("CancelT")})
             Next
 
-            Dim oJArray As JArray = Nothing
             Dim reader As StreamReader = Nothing
             Dim line As String = ""
             Dim data As String

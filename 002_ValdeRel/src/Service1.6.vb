@@ -22,7 +22,6 @@ Partial Public Class Service1
             datostabla = BaseDatos.HacerQuery(CadSql, CadenaConexSuc)
             ' An empty queue sends nothing and writes no log entry.
             If datostabla.Rows.Count > 0 Then
-                Dim Respuesta As String = ""
                 Dim datoenv As New List(Of SaitemfacDetails)
                 For i As Integer = 0 To datostabla.Rows.Count - 1
                     datoenv.Add(New SaitemfacDetails With {
@@ -86,7 +85,6 @@ Partial Public Class Service1
                     })
                 Next
 
-                Dim resultJson As JArray = Nothing
                 Dim objReader As IO.StreamReader = Nothing
                 Dim Datos As String = ""
 
@@ -156,7 +154,6 @@ Partial Public Class Service1
         ' IsNull, such as CodProv or CodUbic, are assigned as read.
         datostabla = BaseDatos.HacerQuery("SELECT TOP 1000 Id,TipoCom,NumeroD,CodProv,NroUnico,IsNull(NroCtrol,'') as NroCtrol,IsNull(CodEsta,'') as CodEsta,IsNull(CodUsua,'') as CodUsua,Signo,Factor,CodUbic,IsNull(Descrip,'') as Descrip,IsNull(Direc1,'') as Direc1,IsNull(Direc2,'') as Direc2,IsNull(Telef,'') as Telef,IsNull(ID3,'') as ID3,Monto,MtoTax,Fletes,TGravable,TExento,DesctoP,RetenIVA,IsNull(CONVERT(varchar,FechaE,20),'') as FechaE,MtoTotal,Contado,Credito,Descto1,Descto2,TotalPrd,TotalSrv,Evento FROM DsDashSaComp order by Id ASC", CadenaConexSuc)
         If datostabla.Rows.Count > 0 Then
-            Dim Respuesta As String = ""
             Dim datoenv As New List(Of SacompDetails)
             For i As Integer = 0 To datostabla.Rows.Count - 1
                 ' Property names here use the casing of SacompDetails, which differs from the
@@ -197,7 +194,6 @@ Partial Public Class Service1
                 })
             Next
 
-            Dim resultJson As JArray = Nothing
             Dim objReader As IO.StreamReader = Nothing
             Dim Datos As String = ""
 

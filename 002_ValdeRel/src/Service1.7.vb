@@ -24,7 +24,6 @@ Partial Public Class Service1
             ' batch stays queued.
             Try
 
-                Dim varSucu As String = ""
                 Dim v_list As List(Of SaitemcomDetails) = New List(Of SaitemcomDetails)()
                 For i = 0 To dtSaitemcom.Rows.Count - 1
                     ' Only the columns wrapped in IsDBNull are mapped from NULL to ""; the other
@@ -198,7 +197,6 @@ Partial Public Class Service1
             Dim serializedData As String
 
             Dim response As StreamReader
-            Dim sResponse As String = ""
             serializedData = JsonConvert.SerializeObject(v_list)
 
             Try

@@ -43,7 +43,6 @@ Partial Public Class Service1
                 })
             Next
 
-            Dim ArrRegs As JArray = Nothing
             Dim objReader As StreamReader = Nothing
             Dim sLine As String = ""
             ' Serialization runs before the Try, so an error here is not logged by this method and
@@ -131,7 +130,6 @@ Partial Public Class Service1
                 })
             Next
 
-            Dim ArrRegs As JArray = Nothing
             Dim objReader As StreamReader = Nothing
             Dim sLine As String = ""
             Dim jsonString As String = JsonConvert.SerializeObject(lista)
@@ -199,7 +197,6 @@ Partial Public Class Service1
                 })
             Next
 
-            Dim ArrRegs As JArray = Nothing
             Dim objReader As StreamReader = Nothing
             Dim sLine As String = ""
             Dim jsonString As String = JsonConvert.SerializeObject(lista)
@@ -284,7 +281,6 @@ Partial Public Class Service1
                  })
             Next
 
-            Dim ArrRegs As JArray = Nothing
             Dim objReader As StreamReader = Nothing
             Dim sLine As String = ""
             Dim jsonString As String = JsonConvert.SerializeObject(lista)
@@ -369,7 +365,6 @@ Partial Public Class Service1
                  })
             Next
 
-            Dim ArrRegs As JArray = Nothing
             Dim objReader As StreamReader = Nothing
             Dim sLine As String = ""
             Dim jsonString As String = JsonConvert.SerializeObject(lista)

@@ -41,7 +41,6 @@ Partial Public Class Service1
                 .Evento = dtRegistro.Rows(i)("Evento")
                     })
             Next
-            Dim jsondataAsignacion As JArray = Nothing
             Dim ReaderAsignacion As StreamReader = Nothing
             Dim datastringAsignacion As String = ""
             Dim postdataAsignacion As String
@@ -126,7 +125,6 @@ Partial Public Class Service1
                 .Evento = dtRegistro.Rows(i)("Evento")
                     })
             Next
-            Dim jsondataAsignacion As JArray = Nothing
             Dim ReaderAsignacion As StreamReader = Nothing
             Dim datastringAsignacion As String = ""
             Dim postdataAsignacion As String
@@ -188,7 +186,6 @@ Partial Public Class Service1
                 .Evento = dtRegistro.Rows(i)("Evento")
                     })
             Next
-            Dim jsondataAsignacion As JArray = Nothing
             Dim ReaderAsignacion As StreamReader = Nothing
             Dim datastringAsignacion As String = ""
             Dim postdataAsignacion As String
@@ -247,7 +244,6 @@ Partial Public Class Service1
                 .Evento = dtRegistro.Rows(i)("Evento")
                     })
             Next
-            Dim jsondataAsignacion As JArray = Nothing
             Dim ReaderAsignacion As StreamReader = Nothing
             Dim datastringAsignacion As String = ""
             Dim postdataAsignacion As String
