@@ -29,7 +29,7 @@ Partial Public Class frmPrincipal
 
             For i As Integer = 0 To dtParametro.Rows.Count - 1
                 ' Every row carries LicSucursal as Serial.
-                Dim analysisDetail = New SafactDetails With
+                Dim detalle = New SafactDetails With
             {
             .Serial = LicSucursal,
             .Tipofac = dtParametro.Rows(i)("TipoFac"),
@@ -69,10 +69,10 @@ Partial Public Class frmPrincipal
             .CancelE = dtParametro.Rows(i)("CancelE"),
             .CancelT = dtParametro.Rows(i)("CancelT")
             }
-                parame.Add(analysisDetail)
+                parame.Add(detalle)
             Next
             Dim reader As StreamReader = Nothing
-            Dim strHTML As String = ""
+            Dim strJson As String = ""
             ' The whole range goes as one JSON array in a single POST, so body size grows with the
             ' number of days picked.
             Dim json As String = JsonConvert.SerializeObject(parame)
@@ -102,11 +102,11 @@ Partial Public Class frmPrincipal
                 ' the Catch log entry.
                 Dim response = CType(request.GetResponse(), HttpWebResponse)
                 reader = New StreamReader(response.GetResponseStream())
-                strHTML = reader.ReadToEnd()
+                strJson = reader.ReadToEnd()
                 reader.Close()
                 response.Close()
                 ' A reply that is not a JSON object throws here and is logged by the Catch.
-                Dim lo As JObject = JObject.Parse(strHTML)
+                Dim lo As JObject = JObject.Parse(strJson)
                 ' Only "COD_000" in "success" counts as accepted. Any other value logs the
                 ' service's "mensaje". A reply without "mensaje" throws on ToString and is logged
                 ' by the Catch instead.
@@ -157,7 +157,7 @@ Partial Public Class frmPrincipal
                 Dim parame As New List(Of SaitemfacDetails)
 
                 For i As Integer = 0 To dtParametro.Rows.Count - 1
-                    Dim analysisDetail = New SaitemfacDetails With
+                    Dim detalle = New SaitemfacDetails With
                     {
                         .Serial = LicSucursal,
                         .TipoFac = dtParametro.Rows(i)("TipoFac"),
@@ -216,10 +216,10 @@ Partial Public Class frmPrincipal
                         .MtoTaxO = dtParametro.Rows(i)("MtoTaxO"),
                         .TipoPVP = dtParametro.Rows(i)("TipoPVP")
                     }
-                    parame.Add(analysisDetail)
+                    parame.Add(detalle)
                 Next
                 Dim reader As StreamReader = Nothing
-                Dim strHTML As String = ""
+                Dim strJson As String = ""
                 Dim json As String = JsonConvert.SerializeObject(parame)
                 Dim engineURL As String = varUrl + "SaitemfacWs"
                 Dim encoding As New UTF8Encoding()
@@ -240,10 +240,10 @@ Partial Public Class frmPrincipal
 
                 Dim response = CType(request.GetResponse(), HttpWebResponse)
                 reader = New StreamReader(response.GetResponseStream())
-                strHTML = reader.ReadToEnd()
+                strJson = reader.ReadToEnd()
                 reader.Close()
                 response.Close()
-                Dim lo As JObject = JObject.Parse(strHTML)
+                Dim lo As JObject = JObject.Parse(strJson)
 
                 If lo("success") = "COD_000" Then
                     HacerQuery("INSERT INTO RalbeNia_Log (Descripcion,Fecha) VALUES ('" & LicSucursal & " | MANUAL: UPLOAD SAITEMFAC' ,'" & Format(Date.Now, "dd/MM/yyyy HH:mm:ss") & "')", CadenaConex)

@@ -91,14 +91,14 @@ Partial Public Class frmPrincipal
                newStream.Close()
 
                'readers
-               Dim _respone As HttpWebResponse = Solicitud.GetResponse
-               reader = New StreamReader(_respone.GetResponseStream)
+               Dim Respuesta As HttpWebResponse = Solicitud.GetResponse
+               reader = New StreamReader(Respuesta.GetResponseStream)
 
                '-Lee los datos de la respuesta
 
                salida = reader.ReadToEnd
                reader.Close()
-               _respone.Close()
+               Respuesta.Close()
 
                ' Only COD_000 in "success" is logged as a successful upload; any other reply logs
                ' the server's mensaje. Doubling single quotes keeps a quote inside LicSucursal from
@@ -209,15 +209,15 @@ Partial Public Class frmPrincipal
             newStream.Write(data, 0, data.Length)
             newStream.Close()
 
-            Dim _respone As HttpWebResponse = Solicitud.GetResponse
+            Dim Respuesta As HttpWebResponse = Solicitud.GetResponse
             ' GetResponse throws a WebException for a non-success HTTP status, so server-side
             ' errors land in the Catch, not in the branch below.
-            reader = New StreamReader(_respone.GetResponseStream)
+            reader = New StreamReader(Respuesta.GetResponseStream)
 
             '-Lee los datos de la respuesta
             salida = reader.ReadToEnd
             reader.Close()
-            _respone.Close()
+            Respuesta.Close()
 
             '''''''''''''''''''''''''''''''''''''
             ' Si hubo error, lo agregamos al log
@@ -338,13 +338,13 @@ Partial Public Class frmPrincipal
             newStream.Write(data, 0, data.Length)
             newStream.Close()
 
-            Dim _respone As HttpWebResponse = Solicitud.GetResponse
-            reader = New StreamReader(_respone.GetResponseStream)
+            Dim Respuesta As HttpWebResponse = Solicitud.GetResponse
+            reader = New StreamReader(Respuesta.GetResponseStream)
 
             '-Lee los datos de la respuesta
             salida = reader.ReadToEnd
             reader.Close()
-            _respone.Close()
+            Respuesta.Close()
 
             '''''''''''''''''''''''''''''''''''''
             ' Si hubo error, lo agregamos al log
@@ -454,13 +454,13 @@ Partial Public Class frmPrincipal
             newStream.Write(data, 0, data.Length)
             newStream.Close()
 
-            Dim _respone As HttpWebResponse = Solicitud.GetResponse
-            reader = New StreamReader(_respone.GetResponseStream)
+            Dim Respuesta As HttpWebResponse = Solicitud.GetResponse
+            reader = New StreamReader(Respuesta.GetResponseStream)
 
             '-Lee los datos de la respuesta
             salida = reader.ReadToEnd
             reader.Close()
-            _respone.Close()
+            Respuesta.Close()
 
             '''''''''''''''''''''''''''''''''''''
             ' Si hubo error, lo agregamos al log
@@ -557,13 +557,13 @@ Partial Public Class frmPrincipal
             newStream.Write(data, 0, data.Length)
             newStream.Close()
 
-            Dim _respone As HttpWebResponse = Solicitud.GetResponse
-            reader = New StreamReader(_respone.GetResponseStream)
+            Dim Respuesta As HttpWebResponse = Solicitud.GetResponse
+            reader = New StreamReader(Respuesta.GetResponseStream)
 
             '-Lee los datos de la respuesta
             salida = reader.ReadToEnd
             reader.Close()
-            _respone.Close()
+            Respuesta.Close()
 
             '''''''''''''''''''''''''''''''''''''
             ' Si hubo error, lo agregamos al log

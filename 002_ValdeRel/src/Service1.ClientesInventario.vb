@@ -37,47 +37,47 @@ Partial Public Class Service1
 
                 Next
                 Dim myReader As StreamReader = Nothing
-                Dim NewTabla As String = JsonConvert.SerializeObject(lstgenerico)
-                Dim WSDaturasUrl As String
+                Dim jsonData As String = JsonConvert.SerializeObject(lstgenerico)
+                Dim WsUrl As String
                 ' This setting is process-wide, so it also applies to requests made later in the
                 ' process, including those in Upload_Sainsta and Upload_Saexis, which do not set
                 ' it.
                 ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls Or SecurityProtocolType.Tls11 Or SecurityProtocolType.Tls12
-                WSDaturasUrl = varUrl & "SaclieWs"
+                WsUrl = varUrl & "SaclieWs"
 
                 Dim encoding As UTF8Encoding = New UTF8Encoding()
 
-                Dim postByteArraySaclieDatauras As Byte() = encoding.GetBytes(NewTabla)
+                Dim postByteArray As Byte() = encoding.GetBytes(jsonData)
                 ' Se crea el llamado al webservice
-                Dim hwrquest As HttpWebRequest
-                hwrquest = WebRequest.Create(WSDaturasUrl)
-                hwrquest.Method = "POST"
-                hwrquest.KeepAlive = True
+                Dim hwrequest As HttpWebRequest
+                hwrequest = WebRequest.Create(WsUrl)
+                hwrequest.Method = "POST"
+                hwrequest.KeepAlive = True
                 ' Timeout is in milliseconds: 1,000,000 ms is about 16.7 minutes. It covers
                 ' GetRequestStream and GetResponse.
-                hwrquest.Timeout = 1000000
-                hwrquest.ContentType = "application/json"
-                hwrquest.UserAgent = "Mozilla/5.0 (Windows; U; Windows NT 6.1; ru; rv:1.9.2.3) Gecko/20100401 Firefox/4.0 (.NET CLR 3.5.30729)"
+                hwrequest.Timeout = 1000000
+                hwrequest.ContentType = "application/json"
+                hwrequest.UserAgent = "Mozilla/5.0 (Windows; U; Windows NT 6.1; ru; rv:1.9.2.3) Gecko/20100401 Firefox/4.0 (.NET CLR 3.5.30729)"
                 ' ContentLength must be the UTF-8 byte count, not the string length. For example,
                 ' "Ñ" is one character but two bytes, and a mismatch makes the write fail.
-                hwrquest.ContentLength = postByteArraySaclieDatauras.Length
+                hwrequest.ContentLength = postByteArray.Length
 
-                Dim requestStream As Stream = hwrquest.GetRequestStream()
-                requestStream.Write(postByteArraySaclieDatauras, 0, postByteArraySaclieDatauras.Length)
+                Dim requestStream As Stream = hwrequest.GetRequestStream()
+                requestStream.Write(postByteArray, 0, postByteArray.Length)
                 requestStream.Close()
-                Dim hwrresponse As HttpWebResponse = hwrquest.GetResponse()
+                Dim hwrresponse As HttpWebResponse = hwrequest.GetResponse()
                 myReader = New StreamReader(hwrresponse.GetResponseStream())
-                Dim respuestaOrdenes As String = ""
+                Dim respuesta As String = ""
                 ' Only the first line is read, so the service's reply must be a single-line JSON
                 ' object.
-                respuestaOrdenes = myReader.ReadLine()
+                respuesta = myReader.ReadLine()
                 myReader.Close()
                 hwrresponse.Close()
 
                 ' The array has slots 0 to 110. A reply with more than 111 properties raises an
                 ' index error, which the Catch below logs.
                 Dim dejson(110)
-                Dim jo As JObject = JObject.Parse(respuestaOrdenes)
+                Dim jo As JObject = JObject.Parse(respuesta)
                 Dim properties As List(Of JToken) = jo.Children().ToList()
                 Dim cont = 0
                 For Each item As JProperty In properties
@@ -136,39 +136,39 @@ Partial Public Class Service1
 
             Next
             Dim myReader As StreamReader = Nothing
-            Dim NewTabla As String = JsonConvert.SerializeObject(lstgenerico)
-            Dim WSDaturas As String
-            Dim WSDaturasUrl As String
+            Dim jsonData As String = JsonConvert.SerializeObject(lstgenerico)
+            Dim respuesta As String
+            Dim WsUrl As String
             Try
 
                 'Produccion
                 ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls Or SecurityProtocolType.Tls11 Or SecurityProtocolType.Tls12
-                WSDaturasUrl = varUrl & "SadepoWs"
+                WsUrl = varUrl & "SadepoWs"
 
                 Dim encoding As UTF8Encoding = New UTF8Encoding()
 
-                Dim postByteArraySadepoDatauras As Byte() = encoding.GetBytes(NewTabla)
+                Dim postByteArray As Byte() = encoding.GetBytes(jsonData)
                 ' Se crea el llamado al webservice
-                Dim hwrquest As HttpWebRequest
-                hwrquest = WebRequest.Create(WSDaturasUrl)
-                hwrquest.Method = "POST"
-                hwrquest.KeepAlive = True
+                Dim hwrequest As HttpWebRequest
+                hwrequest = WebRequest.Create(WsUrl)
+                hwrequest.Method = "POST"
+                hwrequest.KeepAlive = True
                 ' 10,000,000 ms is about 2.8 hours, ten times the timeout used for Saclie and
                 ' Saexis.
-                hwrquest.Timeout = 10000000
-                hwrquest.ContentType = "application/json"
-                hwrquest.UserAgent = "Mozilla/5.0 (Windows; U; Windows NT 6.1; ru; rv:1.9.2.3) Gecko/20100401 Firefox/4.0 (.NET CLR 3.5.30729)"
-                hwrquest.ContentLength = postByteArraySadepoDatauras.Length
-                Dim requestStream As Stream = hwrquest.GetRequestStream()
-                requestStream.Write(postByteArraySadepoDatauras, 0, postByteArraySadepoDatauras.Length)
+                hwrequest.Timeout = 10000000
+                hwrequest.ContentType = "application/json"
+                hwrequest.UserAgent = "Mozilla/5.0 (Windows; U; Windows NT 6.1; ru; rv:1.9.2.3) Gecko/20100401 Firefox/4.0 (.NET CLR 3.5.30729)"
+                hwrequest.ContentLength = postByteArray.Length
+                Dim requestStream As Stream = hwrequest.GetRequestStream()
+                requestStream.Write(postByteArray, 0, postByteArray.Length)
                 requestStream.Close()
-                Dim hwrresponse As HttpWebResponse = hwrquest.GetResponse()
+                Dim hwrresponse As HttpWebResponse = hwrequest.GetResponse()
                 myReader = New StreamReader(hwrresponse.GetResponseStream())
-                WSDaturas = myReader.ReadToEnd()
+                respuesta = myReader.ReadToEnd()
                 myReader.Close()
                 hwrresponse.Close()
 
-                Dim lo As JObject = JObject.Parse(WSDaturas)
+                Dim lo As JObject = JObject.Parse(respuesta)
 
                 If lo("success") = "COD_000" Then
                     For row As Integer = 0 To dtSadepo.Rows.Count - 1
@@ -204,37 +204,37 @@ Partial Public Class Service1
 
             Next
             Dim myReader As StreamReader = Nothing
-            Dim NewTabla As String = JsonConvert.SerializeObject(lstgenerico)
-            Dim WSDaturas As String
-            Dim WSDaturasUrl As String
+            Dim jsonData As String = JsonConvert.SerializeObject(lstgenerico)
+            Dim respuesta As String
+            Dim WsUrl As String
             Try
 
                 'Produccion
-                WSDaturasUrl = varUrl & "SainstaWs"
+                WsUrl = varUrl & "SainstaWs"
 
                 Dim encoding As UTF8Encoding = New UTF8Encoding()
 
-                Dim postByteArraySainstaDatauras As Byte() = encoding.GetBytes(NewTabla)
+                Dim postByteArray As Byte() = encoding.GetBytes(jsonData)
                 ' Se crea el llamado al webservice
-                Dim hwrquest As HttpWebRequest
-                hwrquest = WebRequest.Create(WSDaturasUrl)
-                hwrquest.Method = "POST"
-                hwrquest.KeepAlive = True
+                Dim hwrequest As HttpWebRequest
+                hwrequest = WebRequest.Create(WsUrl)
+                hwrequest.Method = "POST"
+                hwrequest.KeepAlive = True
                 ' 10,000,000 ms is about 2.8 hours.
-                hwrquest.Timeout = 10000000
-                hwrquest.ContentType = "application/json"
-                hwrquest.UserAgent = "Mozilla/5.0 (Windows; U; Windows NT 6.1; ru; rv:1.9.2.3) Gecko/20100401 Firefox/4.0 (.NET CLR 3.5.30729)"
-                hwrquest.ContentLength = postByteArraySainstaDatauras.Length
-                Dim requestStream As Stream = hwrquest.GetRequestStream()
-                requestStream.Write(postByteArraySainstaDatauras, 0, postByteArraySainstaDatauras.Length)
+                hwrequest.Timeout = 10000000
+                hwrequest.ContentType = "application/json"
+                hwrequest.UserAgent = "Mozilla/5.0 (Windows; U; Windows NT 6.1; ru; rv:1.9.2.3) Gecko/20100401 Firefox/4.0 (.NET CLR 3.5.30729)"
+                hwrequest.ContentLength = postByteArray.Length
+                Dim requestStream As Stream = hwrequest.GetRequestStream()
+                requestStream.Write(postByteArray, 0, postByteArray.Length)
                 requestStream.Close()
-                Dim hwrresponse As HttpWebResponse = hwrquest.GetResponse()
+                Dim hwrresponse As HttpWebResponse = hwrequest.GetResponse()
                 myReader = New StreamReader(hwrresponse.GetResponseStream())
-                WSDaturas = myReader.ReadToEnd()
+                respuesta = myReader.ReadToEnd()
                 myReader.Close()
                 hwrresponse.Close()
 
-                Dim lo As JObject = JObject.Parse(WSDaturas)
+                Dim lo As JObject = JObject.Parse(respuesta)
 
                 If lo("success") = "COD_000" Then
                     For row As Integer = 0 To dtSainsta.Rows.Count - 1
@@ -271,39 +271,39 @@ Partial Public Class Service1
 
             Next
             Dim myReader As StreamReader = Nothing
-            Dim NewTabla As String = JsonConvert.SerializeObject(lstgenerico)
-            Dim WSDaturas As String
-            Dim WSDaturasUrl As String
+            Dim jsonData As String = JsonConvert.SerializeObject(lstgenerico)
+            Dim respuesta As String
+            Dim WsUrl As String
             Try
 
                 'Produccion
-                WSDaturasUrl = varUrl & "SaexisWs"
+                WsUrl = varUrl & "SaexisWs"
 
                 Dim encoding As UTF8Encoding = New UTF8Encoding()
 
-                Dim postByteArraySaexisDatauras As Byte() = encoding.GetBytes(NewTabla)
+                Dim postByteArray As Byte() = encoding.GetBytes(jsonData)
                 ' Se crea el llamado al webservice
-                Dim hwrquest As HttpWebRequest
-                hwrquest = WebRequest.Create(WSDaturasUrl)
-                hwrquest.Method = "POST"
-                hwrquest.KeepAlive = True
+                Dim hwrequest As HttpWebRequest
+                hwrequest = WebRequest.Create(WsUrl)
+                hwrequest.Method = "POST"
+                hwrequest.KeepAlive = True
                 ' 1,000,000 ms is about 16.7 minutes.
-                hwrquest.Timeout = 1000000
-                hwrquest.ContentType = "application/json"
-                hwrquest.UserAgent = "Mozilla/5.0 (Windows; U; Windows NT 6.1; ru; rv:1.9.2.3) Gecko/20100401 Firefox/4.0 (.NET CLR 3.5.30729)"
-                hwrquest.ContentLength = postByteArraySaexisDatauras.Length
-                Dim requestStream As Stream = hwrquest.GetRequestStream()
-                requestStream.Write(postByteArraySaexisDatauras, 0, postByteArraySaexisDatauras.Length)
+                hwrequest.Timeout = 1000000
+                hwrequest.ContentType = "application/json"
+                hwrequest.UserAgent = "Mozilla/5.0 (Windows; U; Windows NT 6.1; ru; rv:1.9.2.3) Gecko/20100401 Firefox/4.0 (.NET CLR 3.5.30729)"
+                hwrequest.ContentLength = postByteArray.Length
+                Dim requestStream As Stream = hwrequest.GetRequestStream()
+                requestStream.Write(postByteArray, 0, postByteArray.Length)
                 requestStream.Close()
-                Dim hwrresponse As HttpWebResponse = hwrquest.GetResponse()
+                Dim hwrresponse As HttpWebResponse = hwrequest.GetResponse()
                 myReader = New StreamReader(hwrresponse.GetResponseStream())
-                WSDaturas = myReader.ReadToEnd()
+                respuesta = myReader.ReadToEnd()
                 myReader.Close()
                 hwrresponse.Close()
 
                 ' ReadToEnd takes the whole body, so a reply spread over several lines still
                 ' parses here.
-                Dim jo As JObject = JObject.Parse(WSDaturas)
+                Dim jo As JObject = JObject.Parse(respuesta)
                 ' If "success" is absent, valueJson is Nothing, which does not equal "COD_000", so
                 ' the Else branch runs.
                 Dim valueJson As String = jo("success")

@@ -41,12 +41,12 @@ Partial Public Class Service1
                 .Evento = dtRegistro.Rows(i)("Evento")
                     })
             Next
-            Dim ReaderAsignacion As StreamReader = Nothing
-            Dim datastringAsignacion As String = ""
-            Dim postdataAsignacion As String
+            Dim reader As StreamReader = Nothing
+            Dim datastring As String = ""
+            Dim postdata As String
             ' Serializes the whole batch as one JSON array. Property names of SaservDetails become
             ' the JSON keys.
-            postdataAsignacion = JsonConvert.SerializeObject(ListaRegistros)
+            postdata = JsonConvert.SerializeObject(ListaRegistros)
             Try
                 ' ServicePointManager is process-wide, so this protocol choice also applies to
                 ' every later request the service makes.
@@ -57,32 +57,32 @@ Partial Public Class Service1
                 Dim encoding As UTF8Encoding = New UTF8Encoding()
                 ' ContentLength must be the UTF-8 byte count, not the string length. For example,
                 ' "Año" is 3 characters but 4 bytes.
-                Dim postByteArrayAsignacion() As Byte = encoding.GetBytes(postdataAsignacion)
-                Dim requestAsignacion As HttpWebRequest = DirectCast(WebRequest.Create(serviceUrl), HttpWebRequest)
-                requestAsignacion.Method = "POST"
-                requestAsignacion.KeepAlive = True
+                Dim postByteArray() As Byte = encoding.GetBytes(postdata)
+                Dim request As HttpWebRequest = DirectCast(WebRequest.Create(serviceUrl), HttpWebRequest)
+                request.Method = "POST"
+                request.KeepAlive = True
                 ' Timeout is in milliseconds, so 1000000 is about 16.7 minutes per request.
-                requestAsignacion.Timeout = 1000000
-                requestAsignacion.ContentType = "application/json"
-                requestAsignacion.UserAgent = "Mozilla/5.0 (Windows; U; Windows NT 6.1; ru; rv:1.9.2.3) Gecko/20100401 Firefox/4.0 (.NET CLR 3.5.30729)"
+                request.Timeout = 1000000
+                request.ContentType = "application/json"
+                request.UserAgent = "Mozilla/5.0 (Windows; U; Windows NT 6.1; ru; rv:1.9.2.3) Gecko/20100401 Firefox/4.0 (.NET CLR 3.5.30729)"
                 ' ContentLength has to be set before GetRequestStream, otherwise HttpWebRequest
                 ' throws.
-                requestAsignacion.ContentLength = postByteArrayAsignacion.Length
+                request.ContentLength = postByteArray.Length
 
-                Dim requestStreamAsignacion As Stream = requestAsignacion.GetRequestStream()
-                requestStreamAsignacion.Write(postByteArrayAsignacion, 0, postByteArrayAsignacion.Length)
-                requestStreamAsignacion.Close()
+                Dim requestStream As Stream = request.GetRequestStream()
+                requestStream.Write(postByteArray, 0, postByteArray.Length)
+                requestStream.Close()
                 ' GetResponse throws WebException on a non-success HTTP status, which sends
                 ' control to the Catch.
-                Dim responseAsignacion As HttpWebResponse = requestAsignacion.GetResponse
-                ReaderAsignacion = New StreamReader(responseAsignacion.GetResponseStream())
-                datastringAsignacion = ReaderAsignacion.ReadToEnd()
-                ReaderAsignacion.Close()
-                responseAsignacion.Close()
-                Dim responseDataAsign As JObject = JObject.Parse(datastringAsignacion)
+                Dim response As HttpWebResponse = request.GetResponse
+                reader = New StreamReader(response.GetResponseStream())
+                datastring = reader.ReadToEnd()
+                reader.Close()
+                response.Close()
+                Dim responseData As JObject = JObject.Parse(datastring)
                 ' Success is judged only by the "success" field equal to "COD_000". If the field
                 ' is missing, CStr gives an empty string and the Else branch runs.
-                If CStr(responseDataAsign("success")) = "COD_000" Then
+                If CStr(responseData("success")) = "COD_000" Then
                     For i As Integer = 0 To dtRegistro.Rows.Count - 1
                         NonQuery("DELETE DsDashSaServ WHERE Id='" & dtRegistro.Rows(i)("Id") & "' ", CadenaConexSuc)
                     Next
@@ -93,7 +93,7 @@ Partial Public Class Service1
                 Else
                     ' If the reply has no "mensaje" field, ToString on Nothing throws, and the
                     ' Catch logs that exception's message instead.
-                    HacerQuery("INSERT INTO RalbeNia_Log (Descripcion,Fecha) VALUES ('" & Replace(responseDataAsign("mensaje").ToString, "'", "''") & "' ,'" & Format(Date.Now, "dd/MM/yyyy HH:mm:ss") & "')", CadenaConex)
+                    HacerQuery("INSERT INTO RalbeNia_Log (Descripcion,Fecha) VALUES ('" & Replace(responseData("mensaje").ToString, "'", "''") & "' ,'" & Format(Date.Now, "dd/MM/yyyy HH:mm:ss") & "')", CadenaConex)
                 End If
             Catch ex As Exception
                 ' Any failure after serialization ends here, including network, timeout, parse and
@@ -125,39 +125,39 @@ Partial Public Class Service1
                 .Evento = dtRegistro.Rows(i)("Evento")
                     })
             Next
-            Dim ReaderAsignacion As StreamReader = Nothing
-            Dim datastringAsignacion As String = ""
-            Dim postdataAsignacion As String
-            postdataAsignacion = JsonConvert.SerializeObject(ListaRegistros)
+            Dim reader As StreamReader = Nothing
+            Dim datastring As String = ""
+            Dim postdata As String
+            postdata = JsonConvert.SerializeObject(ListaRegistros)
             Try
                 ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls Or SecurityProtocolType.Tls11 Or SecurityProtocolType.Tls12
                 Dim serviceUrl As String = (varUrl & "SatarjWs")
                 Dim encoding As UTF8Encoding = New UTF8Encoding()
-                Dim postByteArrayAsignacion() As Byte = encoding.GetBytes(postdataAsignacion)
-                Dim requestAsignacion As HttpWebRequest = DirectCast(WebRequest.Create(serviceUrl), HttpWebRequest)
-                requestAsignacion.Method = "POST"
-                requestAsignacion.KeepAlive = True
-                requestAsignacion.Timeout = 1000000
-                requestAsignacion.ContentType = "application/json"
-                requestAsignacion.UserAgent = "Mozilla/5.0 (Windows; U; Windows NT 6.1; ru; rv:1.9.2.3) Gecko/20100401 Firefox/4.0 (.NET CLR 3.5.30729)"
-                requestAsignacion.ContentLength = postByteArrayAsignacion.Length
+                Dim postByteArray() As Byte = encoding.GetBytes(postdata)
+                Dim request As HttpWebRequest = DirectCast(WebRequest.Create(serviceUrl), HttpWebRequest)
+                request.Method = "POST"
+                request.KeepAlive = True
+                request.Timeout = 1000000
+                request.ContentType = "application/json"
+                request.UserAgent = "Mozilla/5.0 (Windows; U; Windows NT 6.1; ru; rv:1.9.2.3) Gecko/20100401 Firefox/4.0 (.NET CLR 3.5.30729)"
+                request.ContentLength = postByteArray.Length
 
-                Dim requestStreamAsignacion As Stream = requestAsignacion.GetRequestStream()
-                requestStreamAsignacion.Write(postByteArrayAsignacion, 0, postByteArrayAsignacion.Length)
-                requestStreamAsignacion.Close()
-                Dim responseAsignacion As HttpWebResponse = requestAsignacion.GetResponse
-                ReaderAsignacion = New StreamReader(responseAsignacion.GetResponseStream())
-                datastringAsignacion = ReaderAsignacion.ReadToEnd()
-                ReaderAsignacion.Close()
-                responseAsignacion.Close()
-                Dim responseDataAsign As JObject = JObject.Parse(datastringAsignacion)
-                If CStr(responseDataAsign("success")) = "COD_000" Then
+                Dim requestStream As Stream = request.GetRequestStream()
+                requestStream.Write(postByteArray, 0, postByteArray.Length)
+                requestStream.Close()
+                Dim response As HttpWebResponse = request.GetResponse
+                reader = New StreamReader(response.GetResponseStream())
+                datastring = reader.ReadToEnd()
+                reader.Close()
+                response.Close()
+                Dim responseData As JObject = JObject.Parse(datastring)
+                If CStr(responseData("success")) = "COD_000" Then
                     For i As Integer = 0 To dtRegistro.Rows.Count - 1
                         NonQuery("DELETE DsDashSaTarj WHERE Id='" & dtRegistro.Rows(i)("Id") & "' ", CadenaConexSuc)
                     Next
                     HacerQuery("INSERT INTO RalbeNia_Log (Descripcion,Fecha) VALUES ('" & Replace(LicSucursal, "'", "''") & " | " & "UPLOAD TABLA SATARJ" & "' ,'" & Format(Date.Now, "dd/MM/yyyy HH:mm:ss") & "')", CadenaConex)
                 Else
-                    HacerQuery("INSERT INTO RalbeNia_Log (Descripcion,Fecha) VALUES ('" & Replace(responseDataAsign("mensaje").ToString, "'", "''") & "' ,'" & Format(Date.Now, "dd/MM/yyyy HH:mm:ss") & "')", CadenaConex)
+                    HacerQuery("INSERT INTO RalbeNia_Log (Descripcion,Fecha) VALUES ('" & Replace(responseData("mensaje").ToString, "'", "''") & "' ,'" & Format(Date.Now, "dd/MM/yyyy HH:mm:ss") & "')", CadenaConex)
                 End If
             Catch ex As Exception
                 HacerQuery("INSERT INTO RalbeNia_Log (Descripcion,Fecha) VALUES ('" & Replace(ex.Message.ToString, "'", "''") & "','" & Format(Date.Now, "dd/MM/yyyy HH:mm:ss") & "')", CadenaConex)
@@ -186,39 +186,39 @@ Partial Public Class Service1
                 .Evento = dtRegistro.Rows(i)("Evento")
                     })
             Next
-            Dim ReaderAsignacion As StreamReader = Nothing
-            Dim datastringAsignacion As String = ""
-            Dim postdataAsignacion As String
-            postdataAsignacion = JsonConvert.SerializeObject(ListaRegistros)
+            Dim reader As StreamReader = Nothing
+            Dim datastring As String = ""
+            Dim postdata As String
+            postdata = JsonConvert.SerializeObject(ListaRegistros)
             Try
                 ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls Or SecurityProtocolType.Tls11 Or SecurityProtocolType.Tls12
                 Dim serviceUrl As String = (varUrl & "SaoperWs")
                 Dim encoding As UTF8Encoding = New UTF8Encoding()
-                Dim postByteArrayAsignacion() As Byte = encoding.GetBytes(postdataAsignacion)
-                Dim requestAsignacion As HttpWebRequest = DirectCast(WebRequest.Create(serviceUrl), HttpWebRequest)
-                requestAsignacion.Method = "POST"
-                requestAsignacion.KeepAlive = True
-                requestAsignacion.Timeout = 1000000
-                requestAsignacion.ContentType = "application/json"
-                requestAsignacion.UserAgent = "Mozilla/5.0 (Windows; U; Windows NT 6.1; ru; rv:1.9.2.3) Gecko/20100401 Firefox/4.0 (.NET CLR 3.5.30729)"
-                requestAsignacion.ContentLength = postByteArrayAsignacion.Length
+                Dim postByteArray() As Byte = encoding.GetBytes(postdata)
+                Dim request As HttpWebRequest = DirectCast(WebRequest.Create(serviceUrl), HttpWebRequest)
+                request.Method = "POST"
+                request.KeepAlive = True
+                request.Timeout = 1000000
+                request.ContentType = "application/json"
+                request.UserAgent = "Mozilla/5.0 (Windows; U; Windows NT 6.1; ru; rv:1.9.2.3) Gecko/20100401 Firefox/4.0 (.NET CLR 3.5.30729)"
+                request.ContentLength = postByteArray.Length
 
-                Dim requestStreamAsignacion As Stream = requestAsignacion.GetRequestStream()
-                requestStreamAsignacion.Write(postByteArrayAsignacion, 0, postByteArrayAsignacion.Length)
-                requestStreamAsignacion.Close()
-                Dim responseAsignacion As HttpWebResponse = requestAsignacion.GetResponse
-                ReaderAsignacion = New StreamReader(responseAsignacion.GetResponseStream())
-                datastringAsignacion = ReaderAsignacion.ReadToEnd()
-                ReaderAsignacion.Close()
-                responseAsignacion.Close()
-                Dim responseDataAsign As JObject = JObject.Parse(datastringAsignacion)
-                If CStr(responseDataAsign("success")) = "COD_000" Then
+                Dim requestStream As Stream = request.GetRequestStream()
+                requestStream.Write(postByteArray, 0, postByteArray.Length)
+                requestStream.Close()
+                Dim response As HttpWebResponse = request.GetResponse
+                reader = New StreamReader(response.GetResponseStream())
+                datastring = reader.ReadToEnd()
+                reader.Close()
+                response.Close()
+                Dim responseData As JObject = JObject.Parse(datastring)
+                If CStr(responseData("success")) = "COD_000" Then
                     For i As Integer = 0 To dtRegistro.Rows.Count - 1
                         NonQuery("DELETE DsDashSaOper WHERE Id='" & dtRegistro.Rows(i)("Id") & "' ", CadenaConexSuc)
                     Next
                     HacerQuery("INSERT INTO RalbeNia_Log (Descripcion,Fecha) VALUES ('" & Replace(LicSucursal, "'", "''") & " | " & "UPLOAD TABLA SAOPER" & "' ,'" & Format(Date.Now, "dd/MM/yyyy HH:mm:ss") & "')", CadenaConex)
                 Else
-                    HacerQuery("INSERT INTO RalbeNia_Log (Descripcion,Fecha) VALUES ('" & Replace(responseDataAsign("mensaje").ToString, "'", "''") & "' ,'" & Format(Date.Now, "dd/MM/yyyy HH:mm:ss") & "')", CadenaConex)
+                    HacerQuery("INSERT INTO RalbeNia_Log (Descripcion,Fecha) VALUES ('" & Replace(responseData("mensaje").ToString, "'", "''") & "' ,'" & Format(Date.Now, "dd/MM/yyyy HH:mm:ss") & "')", CadenaConex)
                 End If
             Catch ex As Exception
                 HacerQuery("INSERT INTO RalbeNia_Log (Descripcion,Fecha) VALUES ('" & Replace(ex.Message.ToString, "'", "''") & "','" & Format(Date.Now, "dd/MM/yyyy HH:mm:ss") & "')", CadenaConex)
@@ -244,39 +244,39 @@ Partial Public Class Service1
                 .Evento = dtRegistro.Rows(i)("Evento")
                     })
             Next
-            Dim ReaderAsignacion As StreamReader = Nothing
-            Dim datastringAsignacion As String = ""
-            Dim postdataAsignacion As String
-            postdataAsignacion = JsonConvert.SerializeObject(ListaRegistros)
+            Dim reader As StreamReader = Nothing
+            Dim datastring As String = ""
+            Dim postdata As String
+            postdata = JsonConvert.SerializeObject(ListaRegistros)
             Try
                 ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls Or SecurityProtocolType.Tls11 Or SecurityProtocolType.Tls12
                 Dim serviceUrl As String = (varUrl & "SaestaWs")
                 Dim encoding As UTF8Encoding = New UTF8Encoding()
-                Dim postByteArrayAsignacion() As Byte = encoding.GetBytes(postdataAsignacion)
-                Dim requestAsignacion As HttpWebRequest = DirectCast(WebRequest.Create(serviceUrl), HttpWebRequest)
-                requestAsignacion.Method = "POST"
-                requestAsignacion.KeepAlive = True
-                requestAsignacion.Timeout = 1000000
-                requestAsignacion.ContentType = "application/json"
-                requestAsignacion.UserAgent = "Mozilla/5.0 (Windows; U; Windows NT 6.1; ru; rv:1.9.2.3) Gecko/20100401 Firefox/4.0 (.NET CLR 3.5.30729)"
-                requestAsignacion.ContentLength = postByteArrayAsignacion.Length
+                Dim postByteArray() As Byte = encoding.GetBytes(postdata)
+                Dim request As HttpWebRequest = DirectCast(WebRequest.Create(serviceUrl), HttpWebRequest)
+                request.Method = "POST"
+                request.KeepAlive = True
+                request.Timeout = 1000000
+                request.ContentType = "application/json"
+                request.UserAgent = "Mozilla/5.0 (Windows; U; Windows NT 6.1; ru; rv:1.9.2.3) Gecko/20100401 Firefox/4.0 (.NET CLR 3.5.30729)"
+                request.ContentLength = postByteArray.Length
 
-                Dim requestStreamAsignacion As Stream = requestAsignacion.GetRequestStream()
-                requestStreamAsignacion.Write(postByteArrayAsignacion, 0, postByteArrayAsignacion.Length)
-                requestStreamAsignacion.Close()
-                Dim responseAsignacion As HttpWebResponse = requestAsignacion.GetResponse
-                ReaderAsignacion = New StreamReader(responseAsignacion.GetResponseStream())
-                datastringAsignacion = ReaderAsignacion.ReadToEnd()
-                ReaderAsignacion.Close()
-                responseAsignacion.Close()
-                Dim responseDataAsign As JObject = JObject.Parse(datastringAsignacion)
-                If CStr(responseDataAsign("success")) = "COD_000" Then
+                Dim requestStream As Stream = request.GetRequestStream()
+                requestStream.Write(postByteArray, 0, postByteArray.Length)
+                requestStream.Close()
+                Dim response As HttpWebResponse = request.GetResponse
+                reader = New StreamReader(response.GetResponseStream())
+                datastring = reader.ReadToEnd()
+                reader.Close()
+                response.Close()
+                Dim responseData As JObject = JObject.Parse(datastring)
+                If CStr(responseData("success")) = "COD_000" Then
                     For i As Integer = 0 To dtRegistro.Rows.Count - 1
                         NonQuery("DELETE DsDashSaEsta WHERE Id='" & dtRegistro.Rows(i)("Id") & "' ", CadenaConexSuc)
                     Next
                     HacerQuery("INSERT INTO RalbeNia_Log (Descripcion,Fecha) VALUES ('" & Replace(LicSucursal, "'", "''") & " | " & "UPLOAD TABLA SAESTA" & "' ,'" & Format(Date.Now, "dd/MM/yyyy HH:mm:ss") & "')", CadenaConex)
                 Else
-                    HacerQuery("INSERT INTO RalbeNia_Log (Descripcion,Fecha) VALUES ('" & Replace(responseDataAsign("mensaje").ToString, "'", "''") & "' ,'" & Format(Date.Now, "dd/MM/yyyy HH:mm:ss") & "')", CadenaConex)
+                    HacerQuery("INSERT INTO RalbeNia_Log (Descripcion,Fecha) VALUES ('" & Replace(responseData("mensaje").ToString, "'", "''") & "' ,'" & Format(Date.Now, "dd/MM/yyyy HH:mm:ss") & "')", CadenaConex)
                 End If
             Catch ex As Exception
                 HacerQuery("INSERT INTO RalbeNia_Log (Descripcion,Fecha) VALUES ('" & Replace(ex.Message.ToString, "'", "''") & "','" & Format(Date.Now, "dd/MM/yyyy HH:mm:ss") & "')", CadenaConex)
