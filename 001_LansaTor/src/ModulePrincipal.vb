@@ -169,14 +169,10 @@ Module ModulePrincipal
         Dim Cripto As New Simple3Des("CHANGE_ME_KEY")
         Dim RutaArchivo As String = Environment.CurrentDirectory & "\configuracion.ini"
         Dim Escritor As New StreamWriter(RutaArchivo)
-        Dim strServer As String = varBDServer
-        Dim strName As String = varBDName
-        Dim strUser As String = varBDUser
-        Dim strPass As String = varBDpass
-        Escritor.WriteLine(strServer)
-        Escritor.WriteLine(strName)
-        Escritor.WriteLine(strUser)
-        Escritor.WriteLine(Cripto.EncryptData(strPass))
+        Escritor.WriteLine(varBDServer)
+        Escritor.WriteLine(varBDName)
+        Escritor.WriteLine(varBDUser)
+        Escritor.WriteLine(Cripto.EncryptData(varBDpass))
         Escritor.WriteLine(varUrl)
         Escritor.Flush()
         Escritor.Close()
